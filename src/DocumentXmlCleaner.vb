@@ -1554,9 +1554,9 @@ Public Class DocumentXmlCleaner
             End If
 
             If stSt.Length = 2 Then
-                stateString = mGetStateFromAbbreviation(oCn, stSt)
+                stateString = frmMain.GetStateFromAbbreviation(oCn, stSt)
             ElseIf stSt.Length > 2 Then
-                stateString = mGetStateFromName(oCn, stSt)
+                stateString = frmMain.GetStateFromName(oCn, stSt)
             End If
 
             If Not String.IsNullOrEmpty(stateString) Then

@@ -14,6 +14,9 @@ Partial Public Class frmMain
 
 #End Region
 
+    ' The time of the last status repaint.
+    Private t As Date
+
     Public Sub UpdateStatus(ByVal Message As String, Optional Force As Boolean = False)
         ' Repaints at most once a second unless Force is set. DoEvents lets the label redraw and
         ' the form respond during a long conversion loop.

@@ -8,8 +8,6 @@ Partial Public Class frmMain
 
 #Region "Member Variables"
 
-    Private Const DSN_CONSTR As String = "DSN=RECO;Uid=RECORDER;Pwd=YOUR_PASSWORD;"
-
 #End Region
 
     ''' <summary>
@@ -202,6 +200,9 @@ Partial Public Class frmMain
         conSrc.ConnectionString = strMiscConnection
         conSrc.Open()
 
+        conMisc.ConnectionString = strDestConnectionString
+        conMisc.Open()
+
         ' This must run before any conversion step, because those steps store through
         ' DataController, for example StoreInstruments.
         DataController.CreateConnectionString(txtDestServer.Text, txtDestDatabase.Text)
@@ -312,6 +313,8 @@ Partial Public Class frmMain
         conDest.Dispose()
         conSrc.Close()
         conSrc.Dispose()
+        conMisc.Close()
+        conMisc.Dispose()
 
         MessageBox.Show("Done")
 

@@ -462,5 +462,166 @@ Partial Public Class frmMain
         Loop
     End Sub
 
+    ''' <summary>
+    ''' Converts the marriage license applications, the idoc documents whose format ends in MA, into
+    ''' MarriageLicenses with the groom (Type 1) and the bride (Type 2) in MarriageParties. A license
+    ''' or party already in the destination is found again and not written twice.
+    ''' </summary>
+    Public Sub ConvertMarriageApps(ByVal conSrc As OleDbConnection, ByVal conDest As OleDbConnection)
+        Dim cmdDocs As New OleDbCommand
+        Dim cmdDest As New OleDbCommand
+        Dim cmdGetXML As New OleDbCommand
+        Dim drDocs As OleDbDataReader
+        Dim SQL As String = String.Empty
+        Dim docid As String = String.Empty
+        Dim licNum As String = String.Empty
+        Dim licID As Integer = 0
+        Dim startID As String = String.Empty
+        Dim recordQty As String = String.Empty
+        Dim topCount As Integer
+        Dim recordLimit As String = String.Empty
+        Dim whereClause As String = String.Empty
+        cmdDocs.Connection = conSrc
+        cmdDest.Connection = conDest
+        cmdGetXML.Connection = conSrc
+
+        startID = txtStartID.Text & String.Empty
+        If Not String.IsNullOrEmpty(startID) Then
+            whereClause = "AND DOCUMENTID >= ? "
+            cmdDocs.Parameters.AddWithValue("@StartID", startID)
+        End If
+
+        recordQty = txtQty.Text & String.Empty
+        If recordQty = "ALL" Or recordQty = "all" Or recordQty = "*" Then
+            recordQty = String.Empty
+        End If
+        If Not String.IsNullOrEmpty(recordQty) AndAlso Integer.TryParse(recordQty, topCount) Then
+            recordLimit = " Top " & topCount
+        End If
+
+        SQL = "SELECT" & recordLimit & " * FROM DOCUMENT WHERE DOCUMENTFORMAT LIKE 'application/idoc%' AND DOCUMENTTITLE NOT LIKE 'TN%' AND DOCUMENTFORMAT LIKE '%MA' " & whereClause & "ORDER BY DOCUMENTID"
+        cmdDocs.CommandText = SQL
+        drDocs = cmdDocs.ExecuteReader
+
+        Dim ns As XNamespace = XNamespace.Get("")
+        Dim xSystem As XName = ns.GetName("system")
+        Dim xN As XName = ns.GetName("n")
+        Dim xC As XName = ns.GetName("c")
+        Dim xV As XName = ns.GetName("v")
+        Dim xUser As XName = ns.GetName("user")
+
+        Do While drDocs.Read()
+            docid = drDocs("DOCUMENTID") & String.Empty
+
+            ' The application's XML is in DOCUMENTDATA, or else in DOCUMENTDATA2.
+            cmdGetXML.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = ?"
+            cmdGetXML.Parameters.Clear()
+            cmdGetXML.Parameters.AddWithValue("@DocumentID", docid)
+            Dim t As Byte() = CType(cmdGetXML.ExecuteScalar(), Byte())
+            If t Is Nothing Then
+                cmdGetXML.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = ?"
+                t = CType(cmdGetXML.ExecuteScalar(), Byte())
+            End If
+            Dim converter As New XmlConverter(t)
+
+            Dim workSection = From sectionselect In converter.Elements.Elements(xSystem).Elements
+                              Select fieldname = CStr(sectionselect.Attribute(xN)), fieldtype = CStr(sectionselect.Attribute(xC)), fieldvalues = sectionselect.Elements(xV)
+
+            Dim userSection = From sectionselect In converter.Elements.Elements(xUser).Elements
+                              Select fieldname = CStr(sectionselect.Attribute(xN)), fieldtype = CStr(sectionselect.Attribute(xC)), fieldvalues = sectionselect.Elements(xV)
+
+            ClearVariables()
+
+            Dim dirtyFields As New List(Of DirtyDocumentField)
+            For Each field In workSection.Union(userSection)
+                Dim f = New DirtyDocumentField()
+                f.DataType = f.ConvertDataType(field.fieldtype)
+                f.FieldName = field.fieldname
+                For Each value In field.fieldvalues
+                    f.Values.Add(CStr(value))
+                Next
+                dirtyFields.Add(f)
+            Next
+
+            Dim doc = DocumentXmlCleaner.Clean(dirtyFields)
+
+            licNum = doc.ExternalId & String.Empty
+            UpdateStatus("Converting marriage license application " & licNum, False)
+            If Not String.IsNullOrEmpty(doc.ErrorLog) Then
+                WriteLogEntry(licNum & "> " & doc.ErrorLog)
+            End If
+
+            licID = GetLicenseID(conDest, licNum)
+            If licID = 0 Then
+                SQL = "INSERT INTO MarriageLicenses ([LicenseNumber], [DocID], [CeremonyDate], [CeremonyType], [RecordingCountyName], [RecordingCountyFileNumber], [AreApplicantsRelated], [HowRelated]) VALUES (?, ?, ?, ?, ?, ?, ?, ?)"
+                cmdDest.CommandText = SQL
+                cmdDest.Parameters.Clear()
+                cmdDest.Parameters.AddWithValue("@LicenseNumber", licNum)
+                cmdDest.Parameters.AddWithValue("@DocID", GetRecordedDocID(conDest, doc.ML))
+                cmdDest.Parameters.AddWithValue("@CeremonyDate", DateOrNull(doc.CeremonyDate))
+                cmdDest.Parameters.AddWithValue("@CeremonyType", doc.CeremonyType & String.Empty)
+                cmdDest.Parameters.AddWithValue("@RecordingCountyName", doc.RecordingCountyName & String.Empty)
+                cmdDest.Parameters.AddWithValue("@RecordingCountyFileNumber", doc.RecordingCountyFileNumber & String.Empty)
+                cmdDest.Parameters.AddWithValue("@AreApplicantsRelated", doc.AreApplicantsRelated & String.Empty)
+                cmdDest.Parameters.AddWithValue("@HowRelated", doc.HowRelated & String.Empty)
+                Try
+                    cmdDest.ExecuteNonQuery()
+                Catch ex As Exception
+                    WriteLogEntry("Exception occurred writing marriage license " & licNum & ": " & ex.Message)
+                End Try
+                licID = GetLicenseID(conDest, licNum)
+            End If
+
+            ' One value list per applicant, in the column order of the insert below.
+            Dim applicants As New List(Of Object())
+            applicants.Add(New Object() {1, doc.GroomFirstName, doc.GroomMiddleName, doc.GroomLastName, String.Empty, doc.GroomSSN, doc.GroomStreetAddress, doc.GroomCity,
+                GetMarriagePartyState(conDest, doc.GroomState & String.Empty), doc.GroomZip, DateOrNull(doc.GroomDOB), doc.GroomBirthCity, doc.GroomBirthState,
+                doc.GroomProofType, doc.GroomEndReasonID, DateOrNull(doc.GroomDivorceDate), doc.GroomDivorcePlace, doc.GroomCourtType, doc.GroomOtherSpecify,
+                doc.GroomFatherName, doc.GroomFatherCity, doc.GroomFatherState, doc.GroomMotherName, doc.GroomMotherCity, doc.GroomMotherState,
+                doc.GroomGuardianName, doc.GroomGuardianCity, doc.GroomGuardianState})
+            applicants.Add(New Object() {2, doc.BrideFirstName, doc.BrideMiddleName, doc.BrideLastName, doc.BrideLastNameAtBirth, doc.BrideSSN, doc.BrideStreetAddress, doc.BrideCity,
+                GetMarriagePartyState(conDest, doc.BrideState & String.Empty), doc.BrideZip, DateOrNull(doc.BrideDOB), doc.BrideBirthCity, doc.BrideBirthState,
+                doc.BrideProofType, doc.BrideEndReason, DateOrNull(doc.BrideDivorceDate), doc.BrideDivorcePlace, doc.BrideCourtType, doc.BrideOtherSpecify,
+                doc.BrideFatherName, doc.BrideFatherCity, doc.BrideFatherState, doc.BrideMotherName, doc.BrideMotherCity, doc.BrideMotherState,
+                doc.BrideGuardianName, doc.BrideGuardianCity, doc.BrideGuardianState})
+
+            For Each applicant As Object() In applicants
+                If licID > 0 AndAlso GetMarriagePartyID(conDest, applicant(0), licID) = 0 Then
+                    SQL = "INSERT INTO MarriageParties ([LicenseID], [Type], [FirstName], [MiddleName], [LastName], [LastNameAtBirth], [SSN], [StreetAddress], [City], [StateID], [Zip], " &
+                        "[DOB], [BirthCity], [BirthState], [ProofType], [EndReasonID], [DivorceDate], [DivorcePlace], [CourtType], [OtherSpecify], [FatherName], [FatherCity], " &
+                        "[FatherState], [MotherName], [MotherCity], [MotherState], [GuardianName], [GuardianCity], [GuardianState]) " &
+                        "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)"
+                    cmdDest.CommandText = SQL
+                    cmdDest.Parameters.Clear()
+                    cmdDest.Parameters.AddWithValue("@LicenseID", licID)
+                    For i As Integer = 0 To applicant.Length - 1
+                        ' A field the application leaves out is written as an empty string.
+                        cmdDest.Parameters.AddWithValue("@p" & i, If(applicant(i), String.Empty))
+                    Next
+                    Try
+                        cmdDest.ExecuteNonQuery()
+                    Catch ex As Exception
+                        WriteLogEntry("Exception occurred writing marriage party " & applicant(0) & " for license " & licNum & ": " & ex.Message)
+                    End Try
+                End If
+            Next
+
+        Loop
+        drDocs.Close()
+
+        cmdDocs.Dispose()
+        cmdDest.Dispose()
+        cmdGetXML.Dispose()
+
+    End Sub
+
+    ''' <summary>
+    ''' A missing date is written as NULL.
+    ''' </summary>
+    Private Function DateOrNull(ByVal value As Nullable(Of Date)) As Object
+        If value.HasValue Then Return value.Value
+        Return DBNull.Value
+    End Function
+
 #End Region
 End Class

@@ -412,9 +412,9 @@ Partial Public Class frmMain
 
                     Dim rectangleArr As New List(Of Rectangle)
 
-                    ' After the loop, imageNum holds the number of the last page written. Only the
-                    ' annotation group for that page is embedded, and every other group is logged.
-                    If pageNumb = imageNum Then
+                    ' Each group whose page was written above is embedded into that page's file,
+                    ' and any other group is logged.
+                    If pageNumMap.ContainsKey(pageNumb) Then
 
                         Dim strVar As String = pageNumMap.Item(pageNumb)
 
@@ -442,7 +442,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub linkSaveSettings_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs)
+    Private Sub linkSaveSettings_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles linkSaveSettings.LinkClicked
         SaveSettings()
     End Sub
 
@@ -475,7 +475,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
         Convert()
     End Sub
 

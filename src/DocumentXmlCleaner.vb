@@ -1688,6 +1688,15 @@ Public Class DocumentXmlCleaner
                                                                .Sec = nRow("Section"), _
                                                                .Legal = nRow("Legal")})
             Next : End If
+        ' Sub and SubCondo2 rows are handed on as the document's Subdiv and SubCondo legals.
+        For Each leg In subTable.Rows
+            dirtyDocument.Subdiv.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), _
+                                                            .Legal = leg("Legal"), .Notes = leg("Remarks"), .LegalSort = leg("Sort")})
+        Next
+        For Each leg In subCondo2Table.Rows
+            dirtyDocument.SubCondo.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), _
+                                                              .Legal = leg("Legal"), .Notes = leg("Remarks"), .Lot = leg("Lot"), .LegalSort = leg("Sort")})
+        Next
         oCmd.Dispose()
         oCn.Close()
         oCn.Dispose()

@@ -557,7 +557,7 @@ Partial Public Class frmMain
                 cmdDest.CommandText = SQL
                 cmdDest.Parameters.Clear()
                 cmdDest.Parameters.AddWithValue("@LicenseNumber", licNum)
-                cmdDest.Parameters.AddWithValue("@DocID", GetRecordedDocID(conDest, doc.ML))
+                cmdDest.Parameters.AddWithValue("@DocID", If(String.IsNullOrEmpty(doc.ML), 0, GetRecordedDocID(conDest, doc.ML)))
                 cmdDest.Parameters.AddWithValue("@CeremonyDate", DateOrNull(doc.CeremonyDate))
                 cmdDest.Parameters.AddWithValue("@CeremonyType", doc.CeremonyType & String.Empty)
                 cmdDest.Parameters.AddWithValue("@RecordingCountyName", doc.RecordingCountyName & String.Empty)

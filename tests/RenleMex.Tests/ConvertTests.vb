@@ -155,12 +155,15 @@ Public Class ConvertTests
             {"GroomFirstName", "John"}, {"GroomLastName", "Smith"}, {"GroomState", "OH"}, {"GroomCountryZip", "USA 43215"}, {"GroomDateOfBirth", "1/2/1980"},
             {"GroomDriversLicense", "true"}, {"GroomSingle", "true"}, {"BrideFirstName", "Jane"}, {"BrideLastName", "Doe"}, {"BrideLastNameAtBirth", "Roe"},
             {"BrideState", "Ohio"}, {"BrideDivorced", "true"}, {"BrideDivorcedDate", "5/5/2010"}, {"BrideFathersName", "Richard Roe"}))
+        AddDocument("M2", "application/idocMA", DocXml({"System_ExternalId", "LIC-10"}))
+        AddConvertedDocument("2014000901")
         AddDocument("D1", "application/idoc", DocXml({"System_ExternalId", "NOT-A-LICENSE"}))
         RunConvert(frm, frm.chkMarriage)
         RunConvert(frm, frm.chkMarriage)
-        Assert.Equal($"LIC-9|{licenseDocId}|2014-06-01 00:00:00|Civil|Franklin|F-1|No", Rows(DestDb, "LicenseNumber, DocID, CeremonyDate, CeremonyType, RecordingCountyName, RecordingCountyFileNumber, AreApplicantsRelated", "FROM MarriageLicenses"))
+        Assert.Equal($"LIC-10|0|-||||;LIC-9|{licenseDocId}|2014-06-01 00:00:00|Civil|Franklin|F-1|No",
+                     Rows(DestDb, "LicenseNumber, DocID, IFNULL(CeremonyDate, '-'), CeremonyType, RecordingCountyName, RecordingCountyFileNumber, AreApplicantsRelated", "FROM MarriageLicenses"))
         Assert.Equal($"1|John|Smith||{ohio}|43215|1980-01-02 00:00:00|1|6|-|;2|Jane|Doe|Roe|{ohio}||-|0|3|2010-05-05 00:00:00|Richard Roe",
-                     Rows(DestDb, "Type, FirstName, LastName, LastNameAtBirth, StateID, Zip, IFNULL(DOB, '-'), ProofType, EndReasonID, IFNULL(DivorceDate, '-'), FatherName", "FROM MarriageParties"))
+                     Rows(DestDb, "Type, FirstName, LastName, LastNameAtBirth, StateID, Zip, IFNULL(DOB, '-'), ProofType, EndReasonID, IFNULL(DivorceDate, '-'), FatherName", "FROM MarriageParties WHERE LicenseID = 1"))
         Assert.Contains("LIC-9> Invalid entry for CeremonySelf: maybe", LogText())
     End Sub
 

@@ -191,10 +191,9 @@ Public Class DocumentXmlCleaner
                     ' same trim is applied to every date field below.
                     If recDateString.EndsWith("T") Then _
                         recDateString = Trim(recDateString.Substring(0, recDateString.Length - 3)).ToString()
-                    ' DateValue runs before IsDate, so text it cannot parse raises here instead of
-                    ' reaching the default. Years 1801 through 2099 pass; any other year is logged
-                    ' and replaced by 1/1/1900.
-                    If IsDate(DateValue(recDateString)) AndAlso (Year(DateValue(recDateString)) > 1800 And Year(DateValue(recDateString)) < 2100) Then
+                    ' Empty or unparseable text and any year outside 1801 through 2099 are logged and
+                    ' replaced by 1/1/1900.
+                    If IsDate(recDateString) AndAlso (Year(DateValue(recDateString)) > 1800 And Year(DateValue(recDateString)) < 2100) Then
                     Else
                         frmMain.WriteLogEntry("Invalid record date. Defaulting to 1/1/1900")
                         recDateString = "1/1/1900 12:00:00 AM"
@@ -797,16 +796,17 @@ Public Class DocumentXmlCleaner
                     If returnDateString.EndsWith("T") Then _
                         returnDateString = Trim(returnDateString.Substring(0, returnDateString.Length - 3)).ToString()
 
-                    If Not String.IsNullOrEmpty(returnDateString) Then
+                    If IsDate(returnDateString) Then
                         ' Rebuilt as short date plus long time in the current culture. A date
                         ' without a time gets midnight, so "3/5/2014" gives "3/5/2014 12:00:00 AM"
-                        ' under US settings. DateValue runs before the year check, so unparseable
-                        ' text raises.
+                        ' under US settings. Unparseable text is cleared.
                         returnDateString = DateValue(returnDateString).ToShortDateString() & " " & TimeValue(returnDateString).ToLongTimeString()
                         If IsDate(DateValue(returnDateString)) AndAlso (Year(DateValue(returnDateString)) > 1800 And Year(DateValue(returnDateString)) < 2100) Then
                         Else
                             returnDateString = String.Empty
                         End If
+                    Else
+                        returnDateString = String.Empty
                     End If
 
                     If Not String.IsNullOrEmpty(returnDateString) Then
@@ -820,8 +820,8 @@ Public Class DocumentXmlCleaner
                     If scanDate.EndsWith("T") Then _
                         scanDate = Trim(scanDate.Substring(0, scanDate.Length - 3)).ToString()
                     ' Scan dates get the same reformatting as mail-back dates but no year window,
-                    ' and empty stays empty.
-                    If Not String.IsNullOrEmpty(scanDate) Then _
+                    ' and empty or unparseable text stays as it is.
+                    If IsDate(scanDate) Then _
                         scanDate = DateValue(scanDate).ToShortDateString() & " " & TimeValue(scanDate).ToLongTimeString()
 
                     dirtyDocument.ScanDate = scanDate
@@ -1236,24 +1236,27 @@ Public Class DocumentXmlCleaner
                     Dim groomDOB As String = dirtyDocumentField.SingleValue
                     If groomDOB.EndsWith("T") Then _
                         groomDOB = Trim(groomDOB.Substring(0, groomDOB.Length - 3)).ToString()
-                    ' DateValue is called before IsDate, so unparseable text raises. There is no
-                    ' year window.
-                    If IsDate(DateValue(groomDOB)) Then
+                    ' Empty or unparseable text gives Nothing. There is no year window.
+                    If IsDate(groomDOB) Then
                         'convert this datetime to scanner date format
 
                         groomDOB = DateValue(groomDOB).ToShortDateString()
+                        dirtyDocument.GroomDOB = groomDOB
+                    Else
+                        dirtyDocument.GroomDOB = Nothing
                     End If
-                    dirtyDocument.GroomDOB = groomDOB
                 Case "BrideDateOfBirth"
                     Dim brideDOB As String = dirtyDocumentField.SingleValue
                     If brideDOB.EndsWith("T") Then _
                         brideDOB = Trim(brideDOB.Substring(0, brideDOB.Length - 3)).ToString()
-                    If IsDate(DateValue(brideDOB)) Then
+                    If IsDate(brideDOB) Then
                         'convert this datetime to scanner date format
 
                         brideDOB = DateValue(brideDOB).ToShortDateString()
+                        dirtyDocument.BrideDOB = brideDOB
+                    Else
+                        dirtyDocument.BrideDOB = Nothing
                     End If
-                    dirtyDocument.BrideDOB = brideDOB
                 Case "GroomDivorcedDate"
                     Dim groomDivorcedDate As String = dirtyDocumentField.SingleValue
 
@@ -1463,6 +1466,7 @@ Public Class DocumentXmlCleaner
                 tempString = returnAddress3
                 returnAddress3 = returnAddress4
                 fullString = tempString
+                stSt = String.Empty
 
                 zip = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
 
@@ -1688,14 +1692,15 @@ Public Class DocumentXmlCleaner
                                                                .Sec = nRow("Section"), _
                                                                .Legal = nRow("Legal")})
             Next : End If
-        ' Sub and SubCondo2 rows are handed on as the document's Subdiv and SubCondo legals.
+        ' Sub and SubCondo2 rows are handed on as legals of the document, with no block or
+        ' subdivision.
         For Each leg In subTable.Rows
-            dirtyDocument.Subdiv.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), _
-                                                            .Legal = leg("Legal"), .Notes = leg("Remarks"), .LegalSort = leg("Sort")})
+            dirtyDocument.Legal.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), .Block = String.Empty, _
+                                                           .Legal = leg("Legal"), .Notes = leg("Remarks"), .Lot = String.Empty, .LegalSort = leg("Sort")})
         Next
         For Each leg In subCondo2Table.Rows
-            dirtyDocument.SubCondo.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), _
-                                                              .Legal = leg("Legal"), .Notes = leg("Remarks"), .Lot = leg("Lot"), .LegalSort = leg("Sort")})
+            dirtyDocument.Legal.Add(New Domain.Legal With {.Rge = leg("Range"), .Twp = leg("Township"), .Sec = leg("Section"), .Block = String.Empty, _
+                                                           .Legal = leg("Legal"), .Notes = leg("Remarks"), .Lot = leg("Lot"), .LegalSort = leg("Sort")})
         Next
         oCmd.Dispose()
         oCn.Close()

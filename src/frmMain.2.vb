@@ -244,7 +244,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Opens its own connection to the destination database. A numeric value is looked up by
     ''' SubCode and anything else by SubdivisionName; when nothing is found a new row is inserted
-    ''' under that name.
+    ''' under that name, with a numeric value as its SubCode too.
     ''' </summary>
     Public Function GetSubdivisionID(ByVal subdiv As String) As Integer
 
@@ -270,10 +270,11 @@ Partial Public Class frmMain
         cmd.CommandText = sql
         GetSubdivisionID = Val(cmd.ExecuteScalar & "")
 
-        ' A missing subdivision is added with an empty SubCode and 0 for Condo and JurisdictionID.
-        ' Insert errors are swallowed, so the result is whatever the follow-up lookup finds, or 0.
+        ' A missing subdivision is added with 0 for Condo and JurisdictionID, and a numeric value
+        ' as its SubCode, so the next lookup by code finds it. Insert errors are swallowed, so the
+        ' result is whatever the follow-up lookup finds, or 0.
         If GetSubdivisionID = 0 Then
-            sql = "INSERT INTO Subdivisions ([SubdivisionName], [SubCode], [Condo], [JurisdictionID]) VALUES ('" & SqlSafe(subdiv) & "', '" & String.Empty & "', " & 0 & ", " & 0 & ")"
+            sql = "INSERT INTO Subdivisions ([SubdivisionName], [SubCode], [Condo], [JurisdictionID]) VALUES ('" & SqlSafe(subdiv) & "', '" & If(IsNumeric(subdiv), SqlSafe(subdiv), String.Empty) & "', " & 0 & ", " & 0 & ")"
             cmd.CommandText = sql
             Try
                 cmd.ExecuteNonQuery()
@@ -281,7 +282,8 @@ Partial Public Class frmMain
 
             End Try
             ' The re-read always matches on name, even for numeric input. For example, "12" with
-            ' no SubCode match is inserted and found again as a subdivision named "12".
+            ' no SubCode match is inserted with SubCode "12" and found again as a subdivision
+            ' named "12".
             sql = "SELECT SubdivisionID FROM Subdivisions WHERE SubdivisionName = '" & SqlSafe(subdiv) & "'"
             cmd.CommandText = sql
             GetSubdivisionID = Val(cmd.ExecuteScalar & "")
@@ -352,6 +354,7 @@ Partial Public Class frmMain
         End If
         cmd.CommandText = sql
         Dim id As Integer = Val(cmd.ExecuteScalar & String.Empty)
+        cmd.Dispose()
         Return id
     End Function
 

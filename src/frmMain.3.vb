@@ -185,7 +185,7 @@ Partial Public Class frmMain
         If Not strLogPath.EndsWith("\") Then strLogPath += "\"
 
         Me.Cursor = Cursors.WaitCursor
-        ' SetFormState is called with False here and with True once every step has finished.
+        ' SetFormState is called with False here and with True once the steps have ended.
         SetFormState(False)
 
         'Create the log file
@@ -194,128 +194,132 @@ Partial Public Class frmMain
         WriteLogEntry("Begin conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]")
 
         'Open connections
-        conDest.ConnectionString = strSrcDocConnectionString
-        conDest.Open()
+        Try
+            conDest.ConnectionString = strSrcDocConnectionString
+            conDest.Open()
 
-        conSrc.ConnectionString = strMiscConnection
-        conSrc.Open()
+            conSrc.ConnectionString = strMiscConnection
+            conSrc.Open()
 
-        conMisc.ConnectionString = strDestConnectionString
-        conMisc.Open()
+            conMisc.ConnectionString = strDestConnectionString
+            conMisc.Open()
 
-        ' This must run before any conversion step, because those steps store through
-        ' DataController, for example StoreInstruments.
-        DataController.CreateConnectionString(txtDestServer.Text, txtDestDatabase.Text)
+            ' This must run before any conversion step, because those steps store through
+            ' DataController, for example StoreInstruments.
+            DataController.CreateConnectionString(txtDestServer.Text, txtDestDatabase.Text)
 
-        If chkCust.Checked = True Then
+            If chkCust.Checked = True Then
 
-            'Convert the customers
-            WriteLogEntry("Converting customers...")
-            ConvertCust(conMisc, conSrc)
-
-        End If
-
-        If chkPartyLookup.Checked = True Then
-
-            'Convert the party lookups
-            WriteLogEntry("Converting party lookups...")
-            ConvertPartyLookups(conMisc, conSrc)
-
-        End If
-
-        If chkUsers.Checked = True Then
-
-            'Convert the users
-            WriteLogEntry("Converting users...")
-            ConvertUsers(conMisc, conSrc)
-
-        End If
-
-        If chkSubdiv.Checked = True Then
-
-            WriteLogEntry("Converting subdivisions...")
-            ConvertSubdiv(conMisc, conSrc)
-
-        End If
-
-        If chkInst.Checked = True Then
-
-            WriteLogEntry("ConvertingInstruments...")
-            ConvertInstruments(conMisc, conSrc)
-
-        End If
-
-        If chkDocs.Checked = True Or chkParties.Checked = True Or chkLegals.Checked = True Or chkAssessorNumbers.Checked = True Then
-
-            If chkDocs.Checked = True Then
-
-                WriteLogEntry("Converting documents...")
+                'Convert the customers
+                WriteLogEntry("Converting customers...")
+                ConvertCust(conMisc, conSrc)
 
             End If
 
-            If chkParties.Checked = True Then
+            If chkPartyLookup.Checked = True Then
 
-                WriteLogEntry("Converting parties...")
-
-            End If
-
-            If chkLegals.Checked = True Then
-
-                WriteLogEntry("Converting legals...")
+                'Convert the party lookups
+                WriteLogEntry("Converting party lookups...")
+                ConvertPartyLookups(conMisc, conSrc)
 
             End If
 
-            If chkAssessorNumbers.Checked = True Then
+            If chkUsers.Checked = True Then
 
-                WriteLogEntry("Converting assessor numbers...")
+                'Convert the users
+                WriteLogEntry("Converting users...")
+                ConvertUsers(conMisc, conSrc)
 
             End If
 
-            ' Documents, parties, legals and assessor numbers all go through this one
-            ' ConvertXMLDocs call. At this level the four check boxes only decide which log lines
-            ' are written.
-            ConvertXMLDocs(conDest, conSrc)
+            If chkSubdiv.Checked = True Then
 
-        End If
+                WriteLogEntry("Converting subdivisions...")
+                ConvertSubdiv(conMisc, conSrc)
 
-        If chkMarriage.Checked = True Then
+            End If
 
-            WriteLogEntry("Converting marriage license applications...")
-            ConvertMarriageApps(conMisc, conSrc)
+            If chkInst.Checked = True Then
 
-        End If
+                WriteLogEntry("ConvertingInstruments...")
+                ConvertInstruments(conMisc, conSrc)
 
-        If chkRelated.Checked = True Then
+            End If
 
-            'Convert the related docs ======================================================================================
-            WriteLogEntry("Converting related docs...")
-            ConvertRelatedDocs(conMisc, conSrc)
+            If chkDocs.Checked = True Or chkParties.Checked = True Or chkLegals.Checked = True Or chkAssessorNumbers.Checked = True Then
 
-        End If
+                If chkDocs.Checked = True Then
 
-        If chkImages.Checked = True Then
+                    WriteLogEntry("Converting documents...")
 
-            'Convert the images =============================================================================================
-            WriteLogEntry("Converting images...")
-            ConvertAllImages(conMisc, conSrc)
+                End If
 
-        End If
+                If chkParties.Checked = True Then
 
-        WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & Environment.NewLine & Environment.NewLine)
-        mLogWriter.Flush()
-        mLogWriter.Close()
+                    WriteLogEntry("Converting parties...")
+
+                End If
+
+                If chkLegals.Checked = True Then
+
+                    WriteLogEntry("Converting legals...")
+
+                End If
+
+                If chkAssessorNumbers.Checked = True Then
+
+                    WriteLogEntry("Converting assessor numbers...")
+
+                End If
+
+                ' Documents, parties, legals and assessor numbers all go through this one
+                ' ConvertXMLDocs call. At this level the four check boxes only decide which log lines
+                ' are written.
+                ConvertXMLDocs(conDest, conSrc)
+
+            End If
+
+            If chkMarriage.Checked = True Then
+
+                WriteLogEntry("Converting marriage license applications...")
+                ConvertMarriageApps(conMisc, conSrc)
+
+            End If
+
+            If chkRelated.Checked = True Then
+
+                'Convert the related docs ======================================================================================
+                WriteLogEntry("Converting related docs...")
+                ConvertRelatedDocs(conMisc, conSrc)
+
+            End If
+
+            If chkImages.Checked = True Then
+
+                'Convert the images =============================================================================================
+                WriteLogEntry("Converting images...")
+                ConvertAllImages(conMisc, conSrc)
+
+            End If
+
+            WriteLogEntry("End conversion [" & Now.ToShortDateString & " " & Now.ToLongTimeString & "]" & Environment.NewLine & Environment.NewLine)
+        Finally
+            ' A step that fails still closes the log and the connections and gives the form back.
+            mLogWriter.Flush()
+            mLogWriter.Close()
+
+            Cursor = Cursors.Default
+            SetFormState(True)
+
+            conDest.Close()
+            conDest.Dispose()
+            conSrc.Close()
+            conSrc.Dispose()
+            conMisc.Close()
+            conMisc.Dispose()
+        End Try
 
         UpdateStatus("Conversion complete!", True)
-        Cursor = Cursors.Default
-        SetFormState(True)
-
-        conDest.Close()
-        conDest.Dispose()
-        conSrc.Close()
-        conSrc.Dispose()
-        conMisc.Close()
-        conMisc.Dispose()
-
         MessageBox.Show("Done")
 
     End Sub

@@ -243,7 +243,7 @@ Partial Public Class frmMain
         For Each subdiv In subdivselect
             SubdivisionCode = subdiv.Id
             If SubdivisionCode.Length > 10 Then
-                WriteLogEntry("Truncating SubCode for Subdivision " & SubdivName)
+                WriteLogEntry("Truncating SubCode for Subdivision " & subdiv.Value)
                 SubdivisionCode = SubdivisionCode.Substring(0, 10)
             End If
 
@@ -257,11 +257,10 @@ Partial Public Class frmMain
             cmdDest.CommandText = SQL
 
             Try
-                ' A failed insert skips that subdivision without a log entry, and the loop
-                ' continues.
+                ' A failed insert skips that subdivision with a log entry, and the loop continues.
                 cmdDest.ExecuteNonQuery()
             Catch ex As Exception
-
+                WriteLogEntry("Exception occurred writing subdivision " & SubdivName & ": " & ex.Message)
             End Try
         Next
         cmdSrc.Dispose()
@@ -335,7 +334,14 @@ Partial Public Class frmMain
             ' keeps only the first column of the first row the UNION returns.
             SQL = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(docid) & "' UNION SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = '" & SqlSafe(docid) & "';"
             cmdGetXML.CommandText = SQL
-            Dim t As Byte() = CType(cmdGetXML.ExecuteScalar(), Byte())
+            Dim t As Byte() = TryCast(cmdGetXML.ExecuteScalar(), Byte())
+            ' A DOCUMENTDATA row without data can come first; the XML is then read from DOCUMENTDATA2.
+            If t Is Nothing Then
+                cmdGetXML.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = ?"
+                cmdGetXML.Parameters.AddWithValue("@DocumentID", docid)
+                t = CType(cmdGetXML.ExecuteScalar(), Byte())
+                cmdGetXML.Parameters.Clear()
+            End If
             Dim converter As New XmlConverter(t)
 
             ' In both sections, a field's n attribute is its name, c is its data type, and every v
@@ -440,6 +446,11 @@ Partial Public Class frmMain
                         relatednumber = String.Empty
                         RelatedDocID = docNumCheck
                     End If
+                Else
+                    relatednumber = relatedNum
+                    relatedbook = relatedBookDoc
+                    relatedPage = relatedPageDoc
+                    RelatedDocID = 0
                 End If
 
                 ' One entry is added per related section, and all entries for a document are
@@ -460,6 +471,11 @@ Partial Public Class frmMain
             DataController.relatedDocs.StoreRelatedDocs(listRelatedDoc)
 
         Loop
+        drDocs.Close()
+
+        cmdDocs.Dispose()
+        cmdDest.Dispose()
+        cmdGetXML.Dispose()
     End Sub
 
     ''' <summary>
@@ -517,7 +533,7 @@ Partial Public Class frmMain
             cmdGetXML.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = ?"
             cmdGetXML.Parameters.Clear()
             cmdGetXML.Parameters.AddWithValue("@DocumentID", docid)
-            Dim t As Byte() = CType(cmdGetXML.ExecuteScalar(), Byte())
+            Dim t As Byte() = TryCast(cmdGetXML.ExecuteScalar(), Byte())
             If t Is Nothing Then
                 cmdGetXML.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = ?"
                 t = CType(cmdGetXML.ExecuteScalar(), Byte())

@@ -154,7 +154,14 @@ Partial Public Class frmMain
             cmdLookup.CommandText = abQuery
             ' UNION drops identical rows, and ExecuteScalar returns only the first column of the
             ' first row. So one blob is read even when both DOCUMENTDATA tables hold the document.
-            Dim byData As Byte() = CType(cmdLookup.ExecuteScalar(), Byte())
+            Dim byData As Byte() = TryCast(cmdLookup.ExecuteScalar(), Byte())
+            ' A DOCUMENTDATA row without data can come first; the XML is then read from DOCUMENTDATA2.
+            If byData Is Nothing Then
+                cmdLookup.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = ?"
+                cmdLookup.Parameters.AddWithValue("@DocumentID", strDocID)
+                byData = CType(cmdLookup.ExecuteScalar(), Byte())
+                cmdLookup.Parameters.Clear()
+            End If
             Dim docXml As New XmlConverter(byData)
             ' Each child of a system or user element is one field. The element name is the field
             ' type, the n attribute is the field name and each v child is one value. The n
@@ -414,6 +421,7 @@ Partial Public Class frmMain
                     strCityStateZip = strReturnAddress2
                     strReturnAddress2 = strReturnAddress3
                     tempAddress = strCityStateZip
+                    strStatePart = String.Empty
                     strZipPart = Strings.Right(tempAddress, tempAddress.Length - (tempAddress.LastIndexOf(" ") + 1))
                     If strZipPart.Length = 5 And IsNumeric(strZipPart) Then
                         strAttorneyZip = Trim(strZipPart)
@@ -940,6 +948,7 @@ Partial Public Class frmMain
         cmdSrc.Dispose()
         cmdSource.Dispose()
         cmdDest.Dispose()
+        conSource.Close()
     End Sub
 
 #End Region

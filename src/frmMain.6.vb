@@ -221,7 +221,7 @@ Partial Public Class frmMain
 
             ' A document's XML is in DOCUMENTDATA when that table has a non-null row for it, and
             ' otherwise in DOCUMENTDATA2. The second query reads from whichever table was chosen.
-            b = CType(cmdSrc2.ExecuteScalar, Byte())
+            b = TryCast(cmdSrc2.ExecuteScalar, Byte())
 
             If Not b Is Nothing Then
                 sTableName = "DOCUMENTDATA"
@@ -517,7 +517,7 @@ Partial Public Class frmMain
                     lo4.ItemType = 2
                     lo4.EventDateTime = sCurrDt
                     lo4.ItemID = iDocID
-                    lo4.UserID = 1
+                    lo4.UserID = iModifiedBy
                     lo4.WorkStation = String.Empty
                     lstLog.Add(lo4)
 

@@ -162,10 +162,10 @@ Partial Public Class frmMain
                 strTmp2Table = String.Empty
 
                 ' Document XML is in DOCUMENTDATA, or in DOCUMENTDATA2 when DOCUMENTDATA has no
-                ' row for this ID. ExecuteScalar returns Nothing when no row matches.
+                ' row with data for this ID. ExecuteScalar returns Nothing when no row matches.
                 strSQL = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(strOldDocNumber) & "'"
                 cmdSource.CommandText = strSQL
-                blobCheck = cmdSource.ExecuteScalar
+                blobCheck = TryCast(cmdSource.ExecuteScalar, Byte())
                 If Not blobCheck Is Nothing Then
                     strTmp2Table = "DOCUMENTDATA"
                 Else
@@ -327,6 +327,7 @@ Partial Public Class frmMain
                         strAddressTemp = strReturnAddr2
                         strReturnAddr2 = strReturn4
                         strCityState = strAddressTemp
+                        strStateTemp = String.Empty
                         strZipTemp = Strings.Right(strCityState, strCityState.Length - (strCityState.LastIndexOf(" ") + 1))
                         If strZipTemp.Length = 5 And IsNumeric(strZipTemp) Then
                             strZip = Trim(strZipTemp)
@@ -798,6 +799,9 @@ Partial Public Class frmMain
             ' already written stay in place, since no transaction wraps the loop. A rerun can
             ' resume with the start ID.
             WriteLogEntry(ex.ToString)
+        Finally
+            If rst IsNot Nothing Then rst.Close()
+            conSQLSource.Close()
         End Try
     End Sub
 

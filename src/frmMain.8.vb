@@ -247,13 +247,19 @@ Partial Public Class frmMain
             End If
 
             ' ExecuteScalar returns the first column of the first row from either table. If the
-            ' attachment is in neither table, data is Nothing and the document is skipped without
-            ' a log entry.
+            ' attachment has no data in either table, data is Nothing and the document is skipped
+            ' without a log entry.
             cmdSQLSRC.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = @AttachmentID UNION SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = @AttachmentID"
             cmdSQLSRC.Parameters.Clear()
             cmdSQLSRC.Parameters.AddWithValue("@AttachmentID", attachId)
 
-            data = CType(cmdSQLSRC.ExecuteScalar, Byte())
+            data = TryCast(cmdSQLSRC.ExecuteScalar, Byte())
+            ' A DOCUMENTDATA row without data can come first; the data is then read from
+            ' DOCUMENTDATA2.
+            If data Is Nothing Then
+                cmdSQLSRC.CommandText = "SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = @AttachmentID"
+                data = TryCast(cmdSQLSRC.ExecuteScalar, Byte())
+            End If
             UpdateStatus("Converting images for doc " & docNum, False)
 
             If docId > 0 Then
@@ -275,6 +281,7 @@ Partial Public Class frmMain
         cmdSrc.Dispose()
         cmdSQLSRC.Dispose()
         cmdDest.Dispose()
+        sqlSRC.Close()
 
     End Sub
 
@@ -379,11 +386,11 @@ Partial Public Class frmMain
             cmd.Parameters.AddWithValue("@FileName", fileName)
             cmd.Parameters.AddWithValue("@PageNumber", imageNum)
 
-            ' A failed Images insert is ignored, and the page file stays on disk.
+            ' A failed Images insert is logged, and the page file stays on disk.
             Try
                 cmd.ExecuteNonQuery()
             Catch ex
-
+                WriteLogEntry(docNo & "> could not write image record " & fileName & ": " & ex.Message)
             End Try
 
         Next
@@ -512,53 +519,58 @@ Partial Public Class frmMain
 
             Dim detailXML As String = reader("DETAILXML") & String.Empty
 
-            If Not String.IsNullOrEmpty(detailXML) Then
-                Try
-                    Dim xml As XElement = XElement.Load(XmlUtility.GetXmlReader(detailXML))
+            Try
+                ' An empty or unreadable detail XML is passed over, and the receipt is built from the
+                ' values passed in.
+                If Not String.IsNullOrEmpty(detailXML) Then
+                    Try
+                        Dim xml As XElement = XElement.Load(XmlUtility.GetXmlReader(detailXML))
 
-                    ' Every element is checked. The loop stops at the first one with a non-empty
-                    ' number attribute, but cust and amount keep the values from the last element
-                    ' read.
-                    Dim receiptVariables = From element In xml.DescendantsAndSelf()
-                                           Select receiptId = element.@number, paidBy = element.@name, totalAmt = element.@total
+                        ' Every element is checked. The loop stops at the first one with a non-empty
+                        ' number attribute, but cust and amount keep the values from the last element
+                        ' read.
+                        Dim receiptVariables = From element In xml.DescendantsAndSelf()
+                                               Select receiptId = element.@number, paidBy = element.@name, totalAmt = element.@total
 
-                    For Each element In receiptVariables
-                        legacyReceiptNumber = element.receiptId & String.Empty
-                        cust = element.paidBy & String.Empty
-                        amount = CDec(element.totalAmt)
-                        If Not String.IsNullOrEmpty(legacyReceiptNumber) Then
-                            Exit For
-                        End If
-                    Next
+                        For Each element In receiptVariables
+                            legacyReceiptNumber = element.receiptId & String.Empty
+                            cust = element.paidBy & String.Empty
+                            amount = CDec(element.totalAmt)
+                            If Not String.IsNullOrEmpty(legacyReceiptNumber) Then
+                                Exit For
+                            End If
+                        Next
+                    Catch ex As Exception
+                        WriteLogEntry(RecNumber & "> " & ex.Message)
+                    End Try
+                End If
 
-
-                    If Not String.IsNullOrEmpty(cust) Then
-                        If cust.Length > 50 Then
-                            WriteLogEntry(RecNumber & "> truncating customer " & cust)
-                            cust = cust.Substring(0, 50)
-                        End If
-                        customerID = GetCustomerID(Dest, cust)
-                    Else
-                        customerID = 0
+                If Not String.IsNullOrEmpty(cust) Then
+                    If cust.Length > 50 Then
+                        WriteLogEntry(RecNumber & "> truncating customer " & cust)
+                        cust = cust.Substring(0, 50)
                     End If
+                    customerID = GetCustomerID(Dest, cust)
+                Else
+                    customerID = 0
+                End If
 
-                    rec = New Domain.Receipt
+                rec = New Domain.Receipt
 
-                    rec.ReceiptNumber = RecNumber '20090820
-                    rec.ReceiptDateTime = CDate(rDate)
-                    rec.Memo = "Original ReceiptNumber: " & legacyReceiptNumber
-                    rec.CustomeriD = customerID
-                    rec.CustomerName = cust
-                    ' allFees is used here, not the total parsed from the XML.
-                    rec.Amount = allFees
+                rec.ReceiptNumber = RecNumber '20090820
+                rec.ReceiptDateTime = CDate(rDate)
+                rec.Memo = "Original ReceiptNumber: " & legacyReceiptNumber
+                rec.CustomeriD = customerID
+                rec.CustomerName = cust
+                ' allFees is used here, not the total parsed from the XML.
+                rec.Amount = allFees
 
-                    GetReceipt = rec
+                GetReceipt = rec
 
-                Catch ex As Exception
-                    WriteLogEntry(RecNumber & "> " & ex.Message)
-                End Try
+            Catch ex As Exception
+                WriteLogEntry(RecNumber & "> " & ex.Message)
+            End Try
 
-            End If
         Else
 
             ' When no legacy receipt matches, the receipt is filed under the "Converted" customer
@@ -576,6 +588,10 @@ Partial Public Class frmMain
             GetReceipt = rec
 
         End If
+
+        reader.Close()
+        cmdSrc.Dispose()
+        cmdDest.Dispose()
 
     End Function
 
@@ -662,9 +678,9 @@ Partial Public Class frmMain
         startIndex = buffer.IndexOf(tag)
         endIndex = buffer.LastIndexOf(closeTag)
 
-        ' A tag at index 0 fails the startIndex > 0 test and gives an empty result. Otherwise the
-        ' span runs from the first opening tag to the end of the last closing tag.
-        If startIndex > 0 And endIndex > startIndex Then
+        ' The span runs from the first opening tag to the end of the last closing tag, and is
+        ' empty when either tag is missing.
+        If startIndex >= 0 And endIndex > startIndex Then
 
             annotationString = buffer.Substring(startIndex, (endIndex + closeTag.Length) - startIndex)
         End If

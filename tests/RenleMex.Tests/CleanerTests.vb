@@ -37,6 +37,9 @@ Public Class CleanerTests
         Assert.Equal("1/1/1900 12:00:00 AM", doc.RecordDateTime)
         Assert.False(doc.ReturnDate.HasValue)
         Assert.Contains("Invalid record date. Defaulting to 1/1/1900", LogText())
+        doc = Clean({"RecordingDate", ""}, {"MailBackDate", "unknown"}, {"ScanDate", "unknown"})
+        Assert.Equal({"1/1/1900 12:00:00 AM", "unknown"}, {doc.RecordDateTime, doc.ScanDate})
+        Assert.False(doc.ReturnDate.HasValue)
     End Sub
 
     <Fact>
@@ -44,9 +47,8 @@ Public Class CleanerTests
         Dim doc = Clean({"Sub", "12W" & s & "34N" & s & "5" & s & "N" & s & "NE", "1W" & s & "2N" & s & "13" & s & "N/2" & s & "SE", "3E" & s & "4S" & s & "7" & s & "SW" & s & "NW"},
                         {"SubCondo2", "9W" & s & "8N" & s & s & "N" & s & "NE" & s & "U12"},
                         {"SixtyFourthSection", "SE", "", "NW"})
-        Assert.Equal({"12W 34N 05 NEN2 SENEN2 1", "1W 2N 13 SEN2 SEN2 2", "3E 4S 07 NWSW4 NWNWSW4 3"},
-                     doc.Subdiv.Select(Function(l) String.Join(" ", l.Rge, l.Twp, l.Sec, l.Legal, l.Notes, l.LegalSort)))
-        Assert.Equal({"9W 8N 00 NE4N2 U12 4"}, doc.SubCondo.Select(Function(l) String.Join(" ", l.Rge, l.Twp, l.Sec, l.Legal, l.Lot, l.LegalSort)))
+        Assert.Equal({"12W 34N 05 NEN2 SENEN2  1", "1W 2N 13 SEN2 SEN2  2", "3E 4S 07 NWSW4 NWNWSW4  3", "9W 8N 00 NE4N2  U12 4"},
+                     doc.Legal.Select(Function(l) String.Join(" ", l.Rge, l.Twp, l.Sec, l.Legal, l.Notes, l.Lot, l.LegalSort)))
     End Sub
 
     <Fact>
@@ -57,6 +59,9 @@ Public Class CleanerTests
         ' A fourth line with neither state nor zip sends the parsing to the third.
         doc = Clean({"ReturnAddress1", "ACME TITLE"}, {"ReturnAddress2", "1 Main St"}, {"ReturnAddress3", "Dayton OH 45402"}, {"ReturnAddress4", "ATTN RECORDS"})
         Assert.Equal({"ATTN RECORDS", "Dayton", "OH", "45402"}, {doc.ReturnAdd2, doc.ReturnCity, doc.ReturnState, doc.ReturnZip})
+        ' A third line too short for a state word is parsed on its own.
+        doc = Clean({"ReturnAddress1", "ACME TITLE"}, {"ReturnAddress2", "1 Main St"}, {"ReturnAddress3", "X"}, {"ReturnAddress4", "ATTN RECORDS"})
+        Assert.Equal({"ATTN RECORDS", "X", "", ""}, {doc.ReturnAdd2, doc.ReturnCity, doc.ReturnState, doc.ReturnZip})
         ' Return1-3 fill the empty slots; a state above StateID 52 is not taken.
         doc = Clean({"Return1", "JOHN DOE"}, {"Return2", "PO Box 9"}, {"Return3", "Hagatna, GU 96910"})
         Assert.Equal({"JOHN DOE", "PO Box 9", "Hagatna", "", "96910"}, {doc.ReturnTo, doc.ReturnAdd1, doc.ReturnCity, doc.ReturnState, doc.ReturnZip})

@@ -36,6 +36,10 @@ Public Class ConvertTests
 
     <Fact>
     Public Sub SubdivisionsComeFromTheLookupSetting()
+        ' With no lookup setting the step fails, and the log and the form are freed all the same.
+        Assert.ThrowsAny(Of Exception)(Sub() RunConvert(frm, frm.chkSubdiv))
+        Assert.True(frm.gbRun.Enabled)
+        Assert.Contains("Converting subdivisions...", LogText())
         Exec(SourceDb, "INSERT INTO SETTINGXML (SETTINGNAME, XMLDOCUMENT) VALUES ('empire.xml.lookup.legal.SubdivisionCode', ?)",
              Text.Encoding.UTF8.GetBytes("<lookup><LookupObject><PropertyKey>12</PropertyKey><PropertyValue>OAK HILLS</PropertyValue></LookupObject></lookup>"))
         RunConvert(frm, frm.chkSubdiv)
@@ -57,7 +61,7 @@ Public Class ConvertTests
 
     <Fact>
     Public Sub DocumentsStoreTheDocumentWithItsReceiptInstrumentAndEvents()
-        Exec(DestDb, "INSERT INTO Users (UserName) VALUES ('jsmith')")
+        Exec(DestDb, "INSERT INTO Users (UserName) VALUES ('admin'), ('jsmith')")
         Exec(DestDb, "INSERT INTO Customers (Name) VALUES ('ACME TITLE')")
         Exec(DestDb, "INSERT INTO Instruments (Code, Name) VALUES ('WD', 'Warranty Deed')")
         Exec(SourceDb, "INSERT INTO RECEIPT (RNUMBER, USERID, RDATE, DETAILXML) VALUES ('R-77', 'jsmith', '2014-03-05 10:00:00', '<receipt number=""77"" name=""ACME TITLE"" total=""20.00""/>')")
@@ -68,14 +72,26 @@ Public Class ConvertTests
         Assert.Equal({": Done"}, RunConvert(frm, frm.chkDocs))
 
         Dim docId = Scalar(DestDb, "SELECT DocID FROM Documents WHERE DocNumber = '2014000100'")
-        Assert.Equal("2014000100|1|3|2014-03-01 00:00:00|2014-03-05 10:15:00|ACME TITLE|1 Main St|Columbus|OH|43215|2014-03-10 00:00:00|2014-03-05 09:30:00|1|D100|1",
+        Assert.Equal("2014000100|1|3|2014-03-01 00:00:00|2014-03-05 10:15:00|ACME TITLE|1 Main St|Columbus|OH|43215|2014-03-10 00:00:00|2014-03-05 09:30:00|2|D100|1",
                      Rows(DestDb, "DocNumber, DepartmentID, Pages, DocumentDate, RecordDateTime, ReturnTo, ReturnAdd1, ReturnCity, ReturnState, ReturnZip, DateReturned, CreateDateTime, CreatorID, OldDocNumber, ReceiptID", "FROM Documents"))
         Assert.Equal("1|CO000001|2014-03-05 10:00:00|Original ReceiptNumber: 77|1|ACME TITLE|25.00", Rows(DestDb, "ReceiptID, ReceiptNumber, ReceiptDateTime, Memo, CustomerID, CustomerName, Amount", "FROM Receipts"))
         Assert.Equal($"1|{docId}|1|25.00", Rows(DestDb, "ReceiptID, DocID, InstrumentID, ChargeTotal", "FROM ReceiptItems"))
         Assert.Equal($"1|1|{docId}|-25.00|Charge;1|1|{docId}|25.00|Cash", Rows(DestDb, "ReceiptID, ReceiptItemID, DocID, Amount, PaymentType", "FROM Transactions"))
         Assert.Equal($"{docId}|1|B12|345", Rows(DestDb, "DocID, InstrumentID, Book, Page", "FROM DocInstruments"))
-        Assert.Equal($"Converted|{docId};Created|{docId};Modified|{docId};Returned|{docId}", Rows(DestDb, "Title, ItemID", "FROM EventLog WHERE EventDateTime IS NOT NULL"))
+        Assert.Equal($"Converted|1|{docId};Created|2|{docId};Modified|2|{docId};Returned|1|{docId}", Rows(DestDb, "Title, UserID, ItemID", "FROM EventLog WHERE EventDateTime IS NOT NULL"))
         Assert.Equal($"{docId}|D100|A1;{docId}|D100|A2", Rows(DestDb, "DocID, DocumentID, AttachmentID", "FROM ConversionKey"))
+
+        ' XML in DOCUMENTDATA2 behind an empty DOCUMENTDATA row; a legacy receipt whose detail XML
+        ' does not parse is still built.
+        Exec(SourceDb, "INSERT INTO RECEIPT (RNUMBER, USERID, RDATE, DETAILXML) VALUES ('R-78', 'jsmith', '2014-03-06 10:00:00', '<receipt')")
+        AddDocument("D101", "application/idoc", DocXml({"System_ExternalId", "2014000101"}, {"System_DocumentType", "WD"}, {"IdocSysProp_ReceiptNumber", "R-78"},
+            {"RecordingDate", "3/6/2014"}, {"TotalFees", "5.00"}))
+        MoveToDocumentData2("D101")
+        frm.txtStartID.Text = "D101"
+        Assert.Equal({": Done"}, RunConvert(frm, frm.chkDocs))
+        Assert.Equal("2|CO000002|2014-03-06 10:00:00|Original ReceiptNumber: |0||5.00",
+                     Rows(DestDb, "ReceiptID, ReceiptNumber, ReceiptDateTime, Memo, CustomerID, CustomerName, Amount", "FROM Receipts WHERE ReceiptID = 2"))
+        Assert.Equal("2014000101|2", Rows(DestDb, "DocNumber, ReceiptID", "FROM Documents WHERE OldDocNumber = 'D101'"))
     End Sub
 
     <Fact>
@@ -103,12 +119,16 @@ Public Class ConvertTests
         Dim docId = AddConvertedDocument("2014000300")
         Dim s = Chr(254)
         AddDocument("D300", "application/idoc", DocXml({"System_ExternalId", "2014000300"},
-            {"PlattedLegal", "12" & s & "3" & s & "A" & s & "OAK HILLS" & s, "7" & s & "ABCD" & s & s & s & "NOTE"},
+            {"PlattedLegal", "12" & s & "3" & s & "A" & s & "OAK HILLS" & s, "7" & s & "ABCD" & s & s & s & "NOTE", "8" & s & "1" & s & s & "77" & s, "9" & s & "1" & s & s & "77" & s},
+            {"Sub", "12W" & s & "34N" & s & "5" & s & "N" & s & "NE"},
             {"PLSSLegal", "12W" & s & "34N" & s & "5" & s & "NE" & s & "SW" & s, "1E" & s & "2N" & s & "3N" & s},
             {"LegalRemarks", "first remark"}))
         RunConvert(frm, frm.chkLegals)
         Dim subdivisionId = Scalar(DestDb, "SELECT SubdivisionID FROM Subdivisions WHERE SubdivisionName = 'OAK HILLS'")
-        Assert.Equal($"{docId}|12|3||34N|12W|5|{subdivisionId}|first remark|1;{docId}|7|ABC|NOTE||||0||2",
+        ' A numeric subdivision code that no subdivision has is added once, under that code.
+        Dim codeId = Scalar(DestDb, "SELECT SubdivisionID FROM Subdivisions WHERE SubCode = '77'")
+        Assert.Equal(2L, Scalar(DestDb, "SELECT COUNT(*) FROM Subdivisions"))
+        Assert.Equal($"{docId}|12|3||34N|12W|5|{subdivisionId}|first remark|1;{docId}|7|ABC|NOTE||||0||2;{docId}|8|1|||||{codeId}||3;{docId}|9|1|||||{codeId}||4;{docId}|||NEN2|34N|12W|05|0||1",
                      Rows(DestDb, "DocID, Lot, Block, Legal, Twp, Rge, Sec, SubdivisionID, Notes, LegalSort", "FROM Legals"))
         Assert.Contains("2014000300> truncating Block ABCD", LogText())
         Assert.Contains("2014000300> invalid TRS data: Twp = 2N; Rge = 1E; Sec = 3N", LogText())
@@ -129,9 +149,10 @@ Public Class ConvertTests
         Dim bookPageId = AddConvertedDocument("2014000002")
         Exec(DestDb, "INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (?, 1, 'B7', '12')", bookPageId)
         AddDocument("D500", "application/idoc", DocXml({"System_ExternalId", "2014000500"}, {"RelatedDocumentNumber", "2014000001", "1234"},
-            {"RelatedBookPage", "B7" & Chr(254) & "12", "B9" & Chr(254) & "1"}))
+            {"RelatedBookPage", "B7" & Chr(254) & "12", "B9" & Chr(254) & "1", "B5" & Chr(254)}))
+        MoveToDocumentData2("D500")
         RunConvert(frm, frm.chkRelated)
-        Assert.Equal($"{docId}|0|00001234||;{docId}|0||B9|1;{docId}|{targetId}|||;{docId}|{bookPageId}|||",
+        Assert.Equal($"{docId}|0|00001234||;{docId}|0||B5|;{docId}|0||B9|1;{docId}|{targetId}|||;{docId}|{bookPageId}|||",
                      Rows(DestDb, "DocID, RelatedDocID, RelatedDocNumber, RelatedBook, RelatedPage", "FROM RelatedDocuments"))
     End Sub
 
@@ -154,8 +175,9 @@ Public Class ConvertTests
             {"CeremonyCivil", "true"}, {"CeremonySelf", "maybe"}, {"RecordingCountyName", "Franklin"}, {"RecordingCountyFileNo", "F-1"}, {"MiscBloodRelated", "No"},
             {"GroomFirstName", "John"}, {"GroomLastName", "Smith"}, {"GroomState", "OH"}, {"GroomCountryZip", "USA 43215"}, {"GroomDateOfBirth", "1/2/1980"},
             {"GroomDriversLicense", "true"}, {"GroomSingle", "true"}, {"BrideFirstName", "Jane"}, {"BrideLastName", "Doe"}, {"BrideLastNameAtBirth", "Roe"},
-            {"BrideState", "Ohio"}, {"BrideDivorced", "true"}, {"BrideDivorcedDate", "5/5/2010"}, {"BrideFathersName", "Richard Roe"}))
+            {"BrideState", "Ohio"}, {"BrideDivorced", "true"}, {"BrideDivorcedDate", "5/5/2010"}, {"BrideFathersName", "Richard Roe"}, {"BrideDateOfBirth", "unknown"}))
         AddDocument("M2", "application/idocMA", DocXml({"System_ExternalId", "LIC-10"}))
+        MoveToDocumentData2("M2")
         AddConvertedDocument("2014000901")
         AddDocument("D1", "application/idoc", DocXml({"System_ExternalId", "NOT-A-LICENSE"}))
         RunConvert(frm, frm.chkMarriage)

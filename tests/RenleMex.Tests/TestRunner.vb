@@ -172,6 +172,14 @@ Public Module SourceData
     End Sub
 
     ''' <summary>
+    ''' Leaves the document's DOCUMENTDATA row without data and puts its XML in DOCUMENTDATA2.
+    ''' </summary>
+    Public Sub MoveToDocumentData2(ByVal documentId As String)
+        Exec(SourceDb, "INSERT INTO DOCUMENTDATA2 SELECT * FROM DOCUMENTDATA WHERE DOCUMENTID = ?", documentId)
+        Exec(SourceDb, "UPDATE DOCUMENTDATA SET DOCUMENTDATA = NULL WHERE DOCUMENTID = ?", documentId)
+    End Sub
+
+    ''' <summary>
     ''' A destination document, as an earlier run of the documents step leaves it.
     ''' </summary>
     Public Function AddConvertedDocument(ByVal docNumber As String, Optional ByVal fileNumber As String = "") As Integer

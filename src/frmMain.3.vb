@@ -161,13 +161,12 @@ Partial Public Class frmMain
 
     Public Sub Convert()
 
+        Dim conDest As New OleDbConnection
+        Dim conSrcDocs As New OdbcConnection
         Dim conSrc As New OleDbConnection
-        Dim conDest As New OdbcConnection
-        Dim conSrcDocs As New OleDbConnection
-        Dim conMisc As New OleDbConnection
 
-        Dim strMiscConnection As String
         Dim strDestConnectionString As String
+        Dim strSrcConnectionString As String
         Dim strSrcDocConnectionString As String
         Dim strLogPath As String
 
@@ -176,9 +175,9 @@ Partial Public Class frmMain
         Dim strDestServer As String = txtDestServer.Text
         Dim strDestDb As String = txtDestDatabase.Text
 
-        strDestConnectionString = Replace(Replace(SQL_CONSTR, "[database]", strSrcDb), "[server]", strSrcServer)
+        strSrcConnectionString = Replace(Replace(SQL_CONSTR, "[database]", strSrcDb), "[server]", strSrcServer)
         strSrcDocConnectionString = Replace(Replace(DSN_CONSTR, "[database]", strSrcDb), "[server]", strSrcServer)
-        strMiscConnection = Replace(Replace(SQL_CONSTR, "[database]", strDestDb), "[server]", strDestServer)
+        strDestConnectionString = Replace(Replace(SQL_CONSTR, "[database]", strDestDb), "[server]", strDestServer)
         strLogPath = Me.txtLog.Text
         ' Ensures "log.txt" is appended as a file inside the folder, not glued onto the folder
         ' name.
@@ -195,14 +194,14 @@ Partial Public Class frmMain
 
         'Open connections
         Try
-            conDest.ConnectionString = strSrcDocConnectionString
+            conSrcDocs.ConnectionString = strSrcDocConnectionString
+            conSrcDocs.Open()
+
+            conDest.ConnectionString = strDestConnectionString
             conDest.Open()
 
-            conSrc.ConnectionString = strMiscConnection
+            conSrc.ConnectionString = strSrcConnectionString
             conSrc.Open()
-
-            conMisc.ConnectionString = strDestConnectionString
-            conMisc.Open()
 
             ' This must run before any conversion step, because those steps store through
             ' DataController, for example StoreInstruments.
@@ -212,7 +211,7 @@ Partial Public Class frmMain
 
                 'Convert the customers
                 WriteLogEntry("Converting customers...")
-                ConvertCust(conMisc, conSrc)
+                ConvertCust(conSrc, conDest)
 
             End If
 
@@ -220,7 +219,7 @@ Partial Public Class frmMain
 
                 'Convert the party lookups
                 WriteLogEntry("Converting party lookups...")
-                ConvertPartyLookups(conMisc, conSrc)
+                ConvertPartyLookups(conSrc, conDest)
 
             End If
 
@@ -228,21 +227,21 @@ Partial Public Class frmMain
 
                 'Convert the users
                 WriteLogEntry("Converting users...")
-                ConvertUsers(conMisc, conSrc)
+                ConvertUsers(conSrc, conDest)
 
             End If
 
             If chkSubdiv.Checked = True Then
 
                 WriteLogEntry("Converting subdivisions...")
-                ConvertSubdiv(conMisc, conSrc)
+                ConvertSubdiv(conSrc, conDest)
 
             End If
 
             If chkInst.Checked = True Then
 
                 WriteLogEntry("ConvertingInstruments...")
-                ConvertInstruments(conMisc, conSrc)
+                ConvertInstruments(conSrc, conDest)
 
             End If
 
@@ -275,14 +274,14 @@ Partial Public Class frmMain
                 ' Documents, parties, legals and assessor numbers all go through this one
                 ' ConvertXMLDocs call. At this level the four check boxes only decide which log lines
                 ' are written.
-                ConvertXMLDocs(conDest, conSrc)
+                ConvertXMLDocs(conSrcDocs, conDest)
 
             End If
 
             If chkMarriage.Checked = True Then
 
                 WriteLogEntry("Converting marriage license applications...")
-                ConvertMarriageApps(conMisc, conSrc)
+                ConvertMarriageApps(conSrc, conDest)
 
             End If
 
@@ -290,7 +289,7 @@ Partial Public Class frmMain
 
                 'Convert the related docs ======================================================================================
                 WriteLogEntry("Converting related docs...")
-                ConvertRelatedDocs(conMisc, conSrc)
+                ConvertRelatedDocs(conSrc, conDest)
 
             End If
 
@@ -298,7 +297,7 @@ Partial Public Class frmMain
 
                 'Convert the images =============================================================================================
                 WriteLogEntry("Converting images...")
-                ConvertAllImages(conMisc, conSrc)
+                ConvertAllImages(conSrc, conDest)
 
             End If
 
@@ -311,12 +310,12 @@ Partial Public Class frmMain
             Cursor = Cursors.Default
             SetFormState(True)
 
+            conSrcDocs.Close()
+            conSrcDocs.Dispose()
             conDest.Close()
             conDest.Dispose()
             conSrc.Close()
             conSrc.Dispose()
-            conMisc.Close()
-            conMisc.Dispose()
         End Try
 
         UpdateStatus("Conversion complete!", True)
@@ -554,7 +553,7 @@ Partial Public Class frmMain
                 WriteLogEntry("Truncating user name :" & strUserName)
                 strUserName = strUserName.Substring(0, 20)
             End If
-            strFullName = CStr(drSrc.Item("USERNAME") & String.Empty)
+            strFullName = drSrc.Item("USERNAME") & String.Empty
             strPassword = drSrc.Item("PASSWORD") & String.Empty
             ' A null or non-numeric ACTIVE value becomes 0.
             intActive = Val(drSrc.Item("ACTIVE") & "")

@@ -51,7 +51,7 @@ Public Class DirtyDocument
     Private _recordingFee As Decimal
     Private _surchargeFee As Decimal
     Private _consideration As Decimal
-    Private _Pages As Integer
+    Private _pages As Integer
     Private _scanPages As Integer
     Private _notes As String
     Private _image As String
@@ -445,10 +445,10 @@ Public Class DirtyDocument
     ''' </summary>
     Property Pages() As Integer
         Get
-            Return _Pages
+            Return _pages
         End Get
         Set(ByVal value As Integer)
-            _Pages = value
+            _pages = value
         End Set
     End Property
 
@@ -929,11 +929,7 @@ Public Class DirtyDocument
         End Set
     End Property
 
-    ''' <summary>
-    ''' This property is backed by _brideEndReasonId, the pair of GroomEndReasonID, even though its
-    ''' name lacks the ID ending.
-    ''' </summary>
-    Property BrideEndReason() As Integer
+    Property BrideEndReasonID() As Integer
         Get
             Return _brideEndReasonId
         End Get

@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class DirtyDocumentField
     Private _fieldName As String
-    Private _datatType As ConvertedDataType
+    Private _dataType As ConvertedDataType
     Private _values As New List(Of String)
 
     Property FieldName() As String
@@ -17,10 +17,10 @@ Public Class DirtyDocumentField
 
     Property DataType() As ConvertedDataType
         Get
-            Return _datatType
+            Return _dataType
         End Get
         Set(ByVal value As ConvertedDataType)
-            _datatType = value
+            _dataType = value
         End Set
     End Property
 

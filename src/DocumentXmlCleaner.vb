@@ -49,7 +49,7 @@ Public Class DocumentXmlCleaner
         Dim stateString As String = String.Empty
         Dim fullString As String = String.Empty
         Dim zip As String = String.Empty
-        Dim stSt As String = String.Empty
+        Dim stateWord As String = String.Empty
         Dim tempString As String = String.Empty
 
 
@@ -329,7 +329,7 @@ Public Class DocumentXmlCleaner
                         Dim sec As String = String.Empty
                         Dim qtr As String = String.Empty
                         Dim qtrqtr As String = String.Empty
-                        Dim sixtyice As String = String.Empty
+                        Dim sixtyFour As String = String.Empty
 
                         If Not String.IsNullOrEmpty(plssLegal) Then
                             If Not plssLegal.StartsWith(Chr(254)) Then
@@ -384,16 +384,14 @@ Public Class DocumentXmlCleaner
                                 ' when the quarter-quarter slot is empty.
                                 If plssLegal.Length > 1 Then
                                     plssLegal = plssLegal.Substring(1, plssLegal.Length - 1)
-                                    sixtyice = plssLegal
+                                    sixtyFour = plssLegal
                                 End If
                             End If
                         End If
                         If legalTable.Rows.Count < counter Then
                             nRow = legalTable.NewRow
                             nRow("Lot") = String.Empty
-                            ' DataRow lookup by column name ignores case when only one column
-                            ' matches, so "BLock" sets the Block column.
-                            nRow("BLock") = String.Empty
+                            nRow("Block") = String.Empty
                             nRow("SubdivisionID") = 0
                             nRow("CityID") = 0
                             nRow("Legal") = String.Empty
@@ -402,7 +400,7 @@ Public Class DocumentXmlCleaner
                             nRow("Section") = sec
                             nRow("Quarter") = qtr
                             nRow("Sixteen") = qtrqtr
-                            nRow("SixtyFour") = sixtyice
+                            nRow("SixtyFour") = sixtyFour
                             nRow("Remarks") = String.Empty
                             nRow("Sort") = counter
                             legalTable.Rows.Add(nRow)
@@ -415,7 +413,7 @@ Public Class DocumentXmlCleaner
                                     nRow("Section") = sec
                                     nRow("Quarter") = qtr
                                     nRow("Sixteen") = qtrqtr
-                                    nRow("SixtyFour") = sixtyice
+                                    nRow("SixtyFour") = sixtyFour
                                     Exit For
                                 End If
                             Next
@@ -494,15 +492,15 @@ Public Class DocumentXmlCleaner
                         Dim twp As String = String.Empty
                         Dim sec As String = String.Empty
                         Dim qtr As String = String.Empty
-                        Dim sixone As String = String.Empty
+                        Dim sixteenth As String = String.Empty
                         ' A single trailing Chr(254) is dropped first, so a value ending in an
                         ' empty sixteenth slot parses the same as one without it.
                         If su.EndsWith(Chr(254)) Then su = su.Substring(0, su.Length - 1)
-                        If Not su.EndsWith(Chr(254)) Then sixone = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
+                        If Not su.EndsWith(Chr(254)) Then sixteenth = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
                         ' Each peel removes the field plus one character, which assumes a Chr(254)
                         ' precedes every field. A value with fewer separators makes Substring
                         ' raise.
-                        su = su.Substring(0, su.Length - (sixone.Length + 1))
+                        su = su.Substring(0, su.Length - (sixteenth.Length + 1))
                         If Not su.EndsWith(Chr(254)) Then qtr = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
                         su = su.Substring(0, su.Length - (qtr.Length + 1))
                         ' Quarter is normalised. "N/2" becomes "N2", one character gets "2" ("N"
@@ -531,7 +529,7 @@ Public Class DocumentXmlCleaner
                             Not String.IsNullOrEmpty(twp) Or _
                             Not String.IsNullOrEmpty(sec) Or _
                             Not String.IsNullOrEmpty(qtr) Or _
-                            Not String.IsNullOrEmpty(sixone) Then
+                            Not String.IsNullOrEmpty(sixteenth) Then
                             subCount += 1
 
                             Dim lRow As DataRow
@@ -541,11 +539,11 @@ Public Class DocumentXmlCleaner
                             lRow("Township") = twp & String.Empty
                             lRow("Section") = sec & String.Empty
                             lRow("Quarter") = qtr & String.Empty
-                            lRow("Sixteen") = sixone & String.Empty
+                            lRow("Sixteen") = sixteenth & String.Empty
                             lRow("SixtyFour") = String.Empty
                             ' Legal is the sixteenth followed by the quarter, for example "NE" and
                             ' "N2" give "NEN2".
-                            lRow("Legal") = sixone & String.Empty & qtr & String.Empty
+                            lRow("Legal") = sixteenth & String.Empty & qtr & String.Empty
                             lRow("Remarks") = String.Empty
                             lRow("Sort") = subCount
                             lRow("RowCount") = counter
@@ -567,22 +565,22 @@ Public Class DocumentXmlCleaner
                         Dim twp As String = String.Empty
                         Dim sec As String = String.Empty
                         Dim qtr As String = String.Empty
-                        Dim six2 As String = String.Empty
+                        Dim sixteenth As String = String.Empty
                         Dim lot As String = String.Empty
                         Dim legal As String = String.Empty
 
                         If Not su.EndsWith(Chr(254)) Then lot = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
                         su = su.Substring(0, su.Length - (lot.Length + 1))
 
-                        If Not su.EndsWith(Chr(254)) Then six2 = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
-                        su = su.Substring(0, su.Length - (six2.Length + 1))
+                        If Not su.EndsWith(Chr(254)) Then sixteenth = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
+                        su = su.Substring(0, su.Length - (sixteenth.Length + 1))
 
-                        If six2.Contains("/2") Then
-                            six2 = six2.Replace("/2", "2")
-                        ElseIf six2.Length = 1 Then
-                            six2 = six2 + "2"
-                        ElseIf six2.Length = 2 And Not six2.Contains("2") Then
-                            six2 = six2 & "4"
+                        If sixteenth.Contains("/2") Then
+                            sixteenth = sixteenth.Replace("/2", "2")
+                        ElseIf sixteenth.Length = 1 Then
+                            sixteenth = sixteenth + "2"
+                        ElseIf sixteenth.Length = 2 And Not sixteenth.Contains("2") Then
+                            sixteenth = sixteenth & "4"
                         End If
 
                         If Not su.EndsWith(Chr(254)) Then qtr = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
@@ -596,7 +594,7 @@ Public Class DocumentXmlCleaner
                             qtr = qtr & "4"
                         End If
                         ' Built after both normalisations, so "NE" and "N" give "NE4N2".
-                        legal = six2 + qtr
+                        legal = sixteenth + qtr
 
                         If Not su.EndsWith(Chr(254)) Then sec = Right(su, su.Length - (su.LastIndexOf(Chr(254)) + 1))
                         su = su.Substring(0, su.Length - (sec.Length + 1))
@@ -609,7 +607,7 @@ Public Class DocumentXmlCleaner
                         If Not String.IsNullOrEmpty(range2) Or _
                             Not String.IsNullOrEmpty(twp) Or _
                             Not String.IsNullOrEmpty(sec) Or _
-                            Not String.IsNullOrEmpty(six2) Or _
+                            Not String.IsNullOrEmpty(sixteenth) Or _
                             Not String.IsNullOrEmpty(qtr) Or _
                             Not String.IsNullOrEmpty(lot) Then
 
@@ -622,7 +620,7 @@ Public Class DocumentXmlCleaner
                             lRow("Township") = twp & String.Empty
                             lRow("Section") = sec & String.Empty
                             lRow("Quarter") = qtr & String.Empty
-                            lRow("Sixteen") = six2 & String.Empty
+                            lRow("Sixteen") = sixteenth & String.Empty
                             lRow("SixtyFour") = String.Empty
                             lRow("Legal") = legal & String.Empty
                             lRow("Remarks") = String.Empty
@@ -1095,7 +1093,7 @@ Public Class DocumentXmlCleaner
                         If dirtyDocumentField.SingleValue.ToString() = "true" Or _
                         dirtyDocumentField.SingleValue.ToString() = "false" Then
                             If CBool(dirtyDocumentField.SingleValue) = True Then
-                                dirtyDocument.BrideEndReason = 3
+                                dirtyDocument.BrideEndReasonID = 3
                             End If
                         Else
                             If String.IsNullOrEmpty(dirtyDocument.ErrorLog) Then
@@ -1110,7 +1108,7 @@ Public Class DocumentXmlCleaner
                         If dirtyDocumentField.SingleValue.ToString() = "true" Or _
                         dirtyDocumentField.SingleValue.ToString() = "false" Then
                             If CBool(dirtyDocumentField.SingleValue) = True Then
-                                dirtyDocument.BrideEndReason = 6
+                                dirtyDocument.BrideEndReasonID = 6
                             End If
                         Else
                             If String.IsNullOrEmpty(dirtyDocument.ErrorLog) Then
@@ -1125,7 +1123,7 @@ Public Class DocumentXmlCleaner
                         If dirtyDocumentField.SingleValue.ToString() = "true" Or _
                         dirtyDocumentField.SingleValue.ToString() = "false" Then
                             If CBool(dirtyDocumentField.SingleValue) = True Then
-                                dirtyDocument.BrideEndReason = 2
+                                dirtyDocument.BrideEndReasonID = 2
                             End If
                         Else
                             If String.IsNullOrEmpty(dirtyDocument.ErrorLog) Then
@@ -1415,15 +1413,15 @@ Public Class DocumentXmlCleaner
             If fullString.Length >= 2 Then
                 ' Only the last word is taken as the state, so "New York" gives "York" for the
                 ' name lookup.
-                stSt = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
+                stateWord = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
             End If
 
             ' Two letters go to the abbreviation lookup and longer words to the name lookup. A
             ' one-letter or empty word leaves the state empty.
-            If stSt.Length = 2 Then
-                stateString = frmMain.GetStateFromAbbreviation(oCn, stSt)
-            ElseIf stSt.Length > 2 Then
-                stateString = frmMain.GetStateFromName(oCn, stSt)
+            If stateWord.Length = 2 Then
+                stateString = frmMain.GetStateFromAbbreviation(oCn, stateWord)
+            ElseIf stateWord.Length > 2 Then
+                stateString = frmMain.GetStateFromName(oCn, stateWord)
             End If
 
             If Not String.IsNullOrEmpty(stateString) Then
@@ -1440,9 +1438,9 @@ Public Class DocumentXmlCleaner
             End If
 
             If Not String.IsNullOrEmpty(fullString) Then
-                ' stSt is cut from the end even when the lookup found no state, so an unmatched
+                ' stateWord is cut from the end even when the lookup found no state, so an unmatched
                 ' last word never reaches city.
-                fullString = Trim(fullString.Substring(0, fullString.Length - stSt.Length))
+                fullString = Trim(fullString.Substring(0, fullString.Length - stateWord.Length))
             End If
 
             If Not String.IsNullOrEmpty(fullString) Then
@@ -1466,7 +1464,7 @@ Public Class DocumentXmlCleaner
                 tempString = returnAddress3
                 returnAddress3 = returnAddress4
                 fullString = tempString
-                stSt = String.Empty
+                stateWord = String.Empty
 
                 zip = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
 
@@ -1488,13 +1486,13 @@ Public Class DocumentXmlCleaner
                 End If
 
                 If fullString.Length >= 2 Then
-                    stSt = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
+                    stateWord = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
                 End If
 
-                If stSt.Length = 2 Then
-                    stateString = frmMain.GetStateFromAbbreviation(oCn, stSt)
-                ElseIf stSt.Length > 2 Then
-                    stateString = frmMain.GetStateFromName(oCn, stSt)
+                If stateWord.Length = 2 Then
+                    stateString = frmMain.GetStateFromAbbreviation(oCn, stateWord)
+                ElseIf stateWord.Length > 2 Then
+                    stateString = frmMain.GetStateFromName(oCn, stateWord)
                 End If
 
                 If Not String.IsNullOrEmpty(stateString) Then
@@ -1509,7 +1507,7 @@ Public Class DocumentXmlCleaner
                 End If
 
                 If Not String.IsNullOrEmpty(fullString) Then
-                    fullString = Trim(fullString.Substring(0, fullString.Length - stSt.Length))
+                    fullString = Trim(fullString.Substring(0, fullString.Length - stateWord.Length))
                 End If
 
                 If Not String.IsNullOrEmpty(fullString) Then
@@ -1554,13 +1552,13 @@ Public Class DocumentXmlCleaner
             End If
 
             If fullString.Length >= 2 Then
-                stSt = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
+                stateWord = (Right(fullString, fullString.Length - (fullString.LastIndexOf(" ") + 1)))
             End If
 
-            If stSt.Length = 2 Then
-                stateString = frmMain.GetStateFromAbbreviation(oCn, stSt)
-            ElseIf stSt.Length > 2 Then
-                stateString = frmMain.GetStateFromName(oCn, stSt)
+            If stateWord.Length = 2 Then
+                stateString = frmMain.GetStateFromAbbreviation(oCn, stateWord)
+            ElseIf stateWord.Length > 2 Then
+                stateString = frmMain.GetStateFromName(oCn, stateWord)
             End If
 
             If Not String.IsNullOrEmpty(stateString) Then
@@ -1575,7 +1573,7 @@ Public Class DocumentXmlCleaner
             End If
 
             If Not String.IsNullOrEmpty(fullString) Then
-                fullString = Trim(fullString.Substring(0, fullString.Length - stSt.Length))
+                fullString = Trim(fullString.Substring(0, fullString.Length - stateWord.Length))
             End If
 
             If Not String.IsNullOrEmpty(fullString) Then

@@ -15,15 +15,15 @@ Partial Public Class frmMain
 #End Region
 
     ' The time of the last status repaint.
-    Private t As Date
+    Private mLastStatusUpdate As Date
 
     Public Sub UpdateStatus(ByVal Message As String, Optional Force As Boolean = False)
         ' Repaints at most once a second unless Force is set. DoEvents lets the label redraw and
         ' the form respond during a long conversion loop.
-        If t.AddSeconds(1) <= Now Or Force Then
+        If mLastStatusUpdate.AddSeconds(1) <= Now Or Force Then
             lblStatus.Text = Message
             Application.DoEvents()
-            t = Now
+            mLastStatusUpdate = Now
         End If
     End Sub
 
@@ -58,12 +58,12 @@ Partial Public Class frmMain
     ''' Turns every input group and the save link on or off together, so settings cannot change
     ''' while a conversion runs.
     ''' </summary>
-    Public Sub SetFormState(ByVal Enabled As Boolean)
-        gbSource.Enabled = Enabled
-        gbDest.Enabled = Enabled
-        gbAreas.Enabled = Enabled
-        gbRun.Enabled = Enabled
-        linkSaveSettings.Enabled = Enabled
+    Public Sub SetFormState(ByVal enable As Boolean)
+        gbSource.Enabled = enable
+        gbDest.Enabled = enable
+        gbAreas.Enabled = enable
+        gbRun.Enabled = enable
+        linkSaveSettings.Enabled = enable
     End Sub
 
 #Region " Recorder Document Actions "

@@ -32,7 +32,7 @@ Partial Public Class frmMain
         cmdDest.Connection = conDest
 
         Dim amt As Decimal
-        Dim strNum As Integer
+        Dim intCredit As Integer
         ' Address-book rows are inserted with Debit equal to this variable's default of 0, because
         ' only the house-account loop below assigns it. Moving that loop first would carry the
         ' last house account's value into address-book rows.
@@ -175,10 +175,10 @@ Partial Public Class frmMain
             ' Credit 1, Debit 0.
             If drDB("PREPAY") = 1 Then
                 intPrepayDebit = 1
-                strNum = 0
+                intCredit = 0
             Else
                 intPrepayDebit = 0
-                strNum = 1
+                intCredit = 1
             End If
 
             amt = Val(drDB("CREDITLIMIT") & "")
@@ -196,7 +196,7 @@ Partial Public Class frmMain
             UpdateStatus("Converting debit customers " & custname, False)
 
             SQL = "INSERT INTO Customers ([Name], [Address1], [Address2], [City], [State], [Zip], [Phone], [Fax], [Email], [Credit], [Debit], [PrintReturnLabels], [ExternalID]) " &
-            "VALUES ('" & SqlSafe(custname) & "', '" & SqlSafe(address1) & "', '" & SqlSafe(address2) & "', '" & SqlSafe(city) & "', '" & SqlSafe(state) & "', '" & SqlSafe(zip) & "', '" & SqlSafe(phone) & "', '" & SqlSafe(fax) & "', '" & SqlSafe(email) & "', " & strNum & ", " & intPrepayDebit & ", " & 1 & ", '" & SqlSafe(abbrev) & "')"
+            "VALUES ('" & SqlSafe(custname) & "', '" & SqlSafe(address1) & "', '" & SqlSafe(address2) & "', '" & SqlSafe(city) & "', '" & SqlSafe(state) & "', '" & SqlSafe(zip) & "', '" & SqlSafe(phone) & "', '" & SqlSafe(fax) & "', '" & SqlSafe(email) & "', " & intCredit & ", " & intPrepayDebit & ", " & 1 & ", '" & SqlSafe(abbrev) & "')"
             cmdDest.CommandText = SQL
 
             'inserts the information into a customer field and prints log if any errors
@@ -597,7 +597,7 @@ Partial Public Class frmMain
                 doc.GroomGuardianName, doc.GroomGuardianCity, doc.GroomGuardianState})
             applicants.Add(New Object() {2, doc.BrideFirstName, doc.BrideMiddleName, doc.BrideLastName, doc.BrideLastNameAtBirth, doc.BrideSSN, doc.BrideStreetAddress, doc.BrideCity,
                 GetMarriagePartyState(conDest, doc.BrideState & String.Empty), doc.BrideZip, DateOrNull(doc.BrideDOB), doc.BrideBirthCity, doc.BrideBirthState,
-                doc.BrideProofType, doc.BrideEndReason, DateOrNull(doc.BrideDivorceDate), doc.BrideDivorcePlace, doc.BrideCourtType, doc.BrideOtherSpecify,
+                doc.BrideProofType, doc.BrideEndReasonID, DateOrNull(doc.BrideDivorceDate), doc.BrideDivorcePlace, doc.BrideCourtType, doc.BrideOtherSpecify,
                 doc.BrideFatherName, doc.BrideFatherCity, doc.BrideFatherState, doc.BrideMotherName, doc.BrideMotherCity, doc.BrideMotherState,
                 doc.BrideGuardianName, doc.BrideGuardianCity, doc.BrideGuardianState})
 

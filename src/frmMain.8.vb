@@ -148,7 +148,7 @@ Partial Public Class frmMain
 
         Dim docNum As String = String.Empty
         Dim Dept As String = String.Empty
-        Dim fulPath As String = String.Empty
+        Dim fullPath As String = String.Empty
         Dim relPath As String = String.Empty
         Dim srcImages As String = String.Empty
         Dim recDate As String = String.Empty
@@ -240,7 +240,7 @@ Partial Public Class frmMain
                 ' The escaped backslashes in the format become folder separators. The path is
                 ' Dept\year\three-letter month\two-digit day under the image root.
                 relPath = Dept & "\" & Format(DateValue(recDate), "yyyy\\MMM\\dd")
-                fulPath = srcImages & relPath
+                fullPath = srcImages & relPath
                 docNum = GetDocNumber(conDest, docId)
 
 
@@ -423,15 +423,15 @@ Partial Public Class frmMain
                     ' and any other group is logged.
                     If pageNumMap.ContainsKey(pageNumb) Then
 
-                        Dim strVar As String = pageNumMap.Item(pageNumb)
+                        Dim pagePath As String = pageNumMap.Item(pageNumb)
 
                         For Each innerElement In chunk.Anns
                             Dim recObj As New Rectangle(CInt(innerElement.x), CInt(innerElement.y), CInt(innerElement.w), CInt(innerElement.h))
                             rectangleArr.Add(recObj)
                         Next
 
-                        Dim ie As New ImageRedactions
-                        ie.EmbedRedactions(strVar, rectangleArr)
+                        Dim redactions As New ImageRedactions
+                        redactions.EmbedRedactions(pagePath, rectangleArr)
                     Else
                         WriteLogEntry(fileName & " did not write annotation due to non-matching page number")
                     End If
@@ -689,7 +689,7 @@ Partial Public Class frmMain
 
     End Function
 
-    Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtQty.TextChanged
+    Private Sub txtQty_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtQty.TextChanged
 
     End Sub
 

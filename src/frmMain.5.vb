@@ -44,7 +44,7 @@ Partial Public Class frmMain
         Dim intDocTypeCount As Integer = 0
         Dim strInstrumentCode As String = String.Empty
         Dim qty As String = String.Empty
-        Dim r1 As String = String.Empty
+        Dim strTop As String = String.Empty
         Dim strTempDocNum As String = String.Empty
         Dim intReceiptCount As Integer = 0
         Dim dataReader As OdbcDataReader
@@ -52,13 +52,13 @@ Partial Public Class frmMain
         Dim lngInstrumentID As Integer
         Dim lngReceiptID As Integer
         Dim strSourceConn As String
-        Dim abQuery As String
+        Dim strSQL As String
         Dim strRelBook As String
         Dim strRelatedPage As String
-        Dim strRecordDate As String
-        Dim strDocVolume As String
+        Dim strDocNumber As String
+        Dim strRecDateTime As String
         Dim strDocDate As String
-        Dim strReceiptDate As String
+        Dim strScanDate As String
         Dim dtmReturned As String
         Dim dtmReturnDate As String
         Dim strReturn As String
@@ -70,7 +70,7 @@ Partial Public Class frmMain
         Dim strFileNumber As String
         Dim strReceiptNum As String
         Dim intpages As Integer
-        Dim curPrincipal As Decimal
+        Dim decRecFee As Decimal
         Dim decTotal As Decimal
         Dim dblconsideration As Decimal
 
@@ -88,25 +88,25 @@ Partial Public Class frmMain
         If Not HasKeyTable() Then
 
             'create conversion key table
-            abQuery = "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [AttachmentID] varchar(50))"
+            strSQL = "CREATE TABLE ConversionKey ([DocID] int, [DocumentID] varchar(50), [AttachmentID] varchar(50))"
             ' The key table is created only once. Later runs append to it, one row per image ID of
             ' each converted document.
-            cmdDest.CommandText = abQuery
+            cmdDest.CommandText = strSQL
             cmdDest.ExecuteNonQuery()
 
             'create index on conversion key table
-            abQuery = "CREATE INDEX idxID ON ConversionKey (DocID, DocumentID)"
-            cmdDest.CommandText = abQuery
+            strSQL = "CREATE INDEX idxID ON ConversionKey (DocID, DocumentID)"
+            cmdDest.CommandText = strSQL
             cmdDest.ExecuteNonQuery()
 
         End If
 
         'get Resources path
-        abQuery = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
-        cmdDest.CommandText = abQuery
+        strSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
+        cmdDest.CommandText = strSQL
         ' With no resource_path row, ExecuteScalar returns Nothing and this yields just
         ' "\Images\".
-        strImagePath = CStr(cmdDest.ExecuteScalar & "\Images\")
+        strImagePath = cmdDest.ExecuteScalar & "\Images\"
 
         strStartID = txtStartID.Text & String.Empty
         If Not String.IsNullOrEmpty(strStartID) Then
@@ -125,15 +125,15 @@ Partial Public Class frmMain
             qty = String.Empty
         End If
         If Not String.IsNullOrEmpty(qty) Then
-            r1 = " Top " & CLng(Val(qty))
+            strTop = " Top " & CLng(Val(qty))
         End If
 
         'query the documents to convert
-        abQuery = "SELECT" & r1 & " * FROM DOCUMENT WHERE DOCUMENTFORMAT LIKE 'application/idoc%' AND DOCUMENTTITLE NOT LIKE 'TN%' AND DOCUMENTFORMAT NOT LIKE '%MA' " & strDocFilter & "ORDER BY DOCUMENTID"
+        strSQL = "SELECT" & strTop & " * FROM DOCUMENT WHERE DOCUMENTFORMAT LIKE 'application/idoc%' AND DOCUMENTTITLE NOT LIKE 'TN%' AND DOCUMENTFORMAT NOT LIKE '%MA' " & strDocFilter & "ORDER BY DOCUMENTID"
         ' Only idoc-format documents are taken, and titles starting with TN and formats ending in
-        ' MA are left out. r1 starts with a space and strDocFilter ends with one, so the pieces
+        ' MA are left out. strTop starts with a space and strDocFilter ends with one, so the pieces
         ' join correctly.
-        cmdSrc.CommandText = abQuery
+        cmdSrc.CommandText = strSQL
         dataReader = cmdSrc.ExecuteReader
 
         'process documents
@@ -150,8 +150,8 @@ Partial Public Class frmMain
             dtmCreateDate = DateValue(dataReader.Item("CREATEDATE")) & " " & TimeValue(dataReader.Item("CREATEDATE"))
             dtmModDate = DateValue(dataReader.Item("MODIFICATIONDATE")) & " " & TimeValue(dataReader.Item("MODIFICATIONDATE"))
 
-            abQuery = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "' UNION SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "';"
-            cmdLookup.CommandText = abQuery
+            strSQL = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "' UNION SELECT DOCUMENTDATA FROM DOCUMENTDATA2 WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "';"
+            cmdLookup.CommandText = strSQL
             ' UNION drops identical rows, and ExecuteScalar returns only the first column of the
             ' first row. So one blob is read even when both DOCUMENTDATA tables hold the document.
             Dim byData As Byte() = TryCast(cmdLookup.ExecuteScalar(), Byte())
@@ -239,33 +239,31 @@ Partial Public Class frmMain
             End If
 
             'get record date or populate with default value
-            strRecordDate = eleDoc.ExternalId
-            ' strRecordDate holds the external ID, which becomes DocNumber and prefixes every log
-            ' line. strDocVolume holds the record date and time.
-            strDocVolume = eleDoc.RecordDateTime
-            If strDocVolume Is Nothing Then
-                strDocVolume = CStr(DateValue("1/1/1900"))
+            strDocNumber = eleDoc.ExternalId
+            strRecDateTime = eleDoc.RecordDateTime
+            If strRecDateTime Is Nothing Then
+                strRecDateTime = CStr(DateValue("1/1/1900"))
                 If chkDocs.Checked Then
-                    WriteLogEntry(strRecordDate & "> Invalid record date. Defaulted to 1/1/1900.")
+                    WriteLogEntry(strDocNumber & "> Invalid record date. Defaulted to 1/1/1900.")
                 End If
-            ElseIf strDocVolume.Substring(0, 10) <> "12/30/1899" Then
+            ElseIf strRecDateTime.Substring(0, 10) <> "12/30/1899" Then
                 ' Out-of-range dates fall back to 1/1/1900 without a log line. Only unparseable
                 ' text is logged. The text form of the default follows the current culture.
-                If IsDate(strDocVolume) Then
-                    If CDate(strDocVolume) < DateValue("1/1/1800") Or CDate(strDocVolume) > DateValue("12/31/2100") Then
-                        strDocVolume = CStr(DateValue("1/1/1900"))
+                If IsDate(strRecDateTime) Then
+                    If CDate(strRecDateTime) < DateValue("1/1/1800") Or CDate(strRecDateTime) > DateValue("12/31/2100") Then
+                        strRecDateTime = CStr(DateValue("1/1/1900"))
                     End If
                 Else
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> Invalid record date. Defaulting to 1/1/1900.")
+                        WriteLogEntry(strDocNumber & "> Invalid record date. Defaulting to 1/1/1900.")
                     End If
-                    strDocVolume = CStr(DateValue("1/1/1900"))
+                    strRecDateTime = CStr(DateValue("1/1/1900"))
                 End If
             Else
                 ' 12/30/1899 is day zero of OLE Automation dates, so a value on that day carries
                 ' only a time of day. It skips the range check and keeps that date with its own
                 ' time.
-                strDocVolume = "12/30/1899 " & TimeValue(eleDoc.RecordDateTime)
+                strRecDateTime = "12/30/1899 " & TimeValue(eleDoc.RecordDateTime)
             End If
 
             'get document date or leave empty
@@ -288,11 +286,11 @@ Partial Public Class frmMain
             End If
 
             'get scan date
-            strReceiptDate = eleDoc.ScanDate
+            strScanDate = eleDoc.ScanDate
             ' An unparseable scan date is kept as raw text. Any non-empty value still produces a
             ' Scanned event.
-            If IsDate(strReceiptDate) Then
-                strReceiptDate = DateValue(eleDoc.ScanDate) & " " & TimeValue(eleDoc.ScanDate)
+            If IsDate(strScanDate) Then
+                strScanDate = DateValue(eleDoc.ScanDate) & " " & TimeValue(eleDoc.ScanDate)
             End If
 
             'get return date
@@ -366,7 +364,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyZip.Length > 10 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> invalid zip code: " & strAttorneyZip)
+                        WriteLogEntry(strDocNumber & "> invalid zip code: " & strAttorneyZip)
                         strAttorneyZip = String.Empty
                     End If
                 End If
@@ -395,7 +393,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyState.Length > 2 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> invalid state: " & strAttorneyState)
+                        WriteLogEntry(strDocNumber & "> invalid state: " & strAttorneyState)
                         strAttorneyState = String.Empty
                     End If
                 End If
@@ -411,7 +409,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyCity.Length > 50 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> truncating city" & strAttorneyCity)
+                        WriteLogEntry(strDocNumber & "> truncating city" & strAttorneyCity)
                     End If
                     strAttorneyCity = strAttorneyCity.Substring(0, 50)
                 End If
@@ -432,7 +430,7 @@ Partial Public Class frmMain
                     End If
                     If strAttorneyZip.Length > 10 Then
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> invalid zip code: " & strAttorneyZip)
+                            WriteLogEntry(strDocNumber & "> invalid zip code: " & strAttorneyZip)
                             strAttorneyZip = String.Empty
                         End If
                     End If
@@ -454,7 +452,7 @@ Partial Public Class frmMain
                     End If
                     If strAttorneyState.Length > 2 Then
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> invalid state: " & strAttorneyState)
+                            WriteLogEntry(strDocNumber & "> invalid state: " & strAttorneyState)
                             strAttorneyState = String.Empty
                         End If
                     End If
@@ -469,7 +467,7 @@ Partial Public Class frmMain
                     End If
                     If strAttorneyCity.Length > 50 Then
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> truncating city" & strAttorneyCity)
+                            WriteLogEntry(strDocNumber & "> truncating city" & strAttorneyCity)
                         End If
                         strAttorneyCity = strAttorneyCity.Substring(0, 50)
                     End If
@@ -488,7 +486,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyZip.Length > 10 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> invalid zip code: " & strAttorneyZip)
+                        WriteLogEntry(strDocNumber & "> invalid zip code: " & strAttorneyZip)
                         strAttorneyZip = String.Empty
                     End If
                 End If
@@ -510,7 +508,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyState.Length > 2 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> invalid state: " & strAttorneyState)
+                        WriteLogEntry(strDocNumber & "> invalid state: " & strAttorneyState)
                         strAttorneyState = String.Empty
                     End If
                 End If
@@ -525,7 +523,7 @@ Partial Public Class frmMain
                 End If
                 If strAttorneyCity.Length > 50 Then
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> truncating city" & strAttorneyCity)
+                        WriteLogEntry(strDocNumber & "> truncating city" & strAttorneyCity)
                     End If
                     strAttorneyCity = strAttorneyCity.Substring(0, 50)
                 End If
@@ -536,19 +534,19 @@ Partial Public Class frmMain
                 ' Each return line over 50 characters is cut to 50, and the full text is logged
                 ' first.
                 If chkDocs.Checked Then
-                    WriteLogEntry(strRecordDate & "> truncating return to: " & strReturn)
+                    WriteLogEntry(strDocNumber & "> truncating return to: " & strReturn)
                 End If
                 strReturn = strReturn.Substring(0, 50)
             End If
             If strReturnAddress1.Length > 50 Then
                 If chkDocs.Checked Then
-                    WriteLogEntry(strRecordDate & "> truncating return address 1: " & strReturnAddress1)
+                    WriteLogEntry(strDocNumber & "> truncating return address 1: " & strReturnAddress1)
                 End If
                 strReturnAddress1 = strReturnAddress1.Substring(0, 50)
             End If
             If strReturnAddress2.Length > 50 Then
                 If chkDocs.Checked Then
-                    WriteLogEntry(strRecordDate & "> truncating return address 2: " & strReturnAddress2)
+                    WriteLogEntry(strDocNumber & "> truncating return address 2: " & strReturnAddress2)
                 End If
                 strReturnAddress2 = strReturnAddress2.Substring(0, 50)
             End If
@@ -558,7 +556,7 @@ Partial Public Class frmMain
             ' The file number is limited to 20 characters.
             If strFileNumber.Length > 20 Then
                 If chkDocs.Checked Then
-                    WriteLogEntry(strRecordDate & "> truncating File Number " & strFileNumber)
+                    WriteLogEntry(strDocNumber & "> truncating File Number " & strFileNumber)
                     strFileNumber = strFileNumber.Substring(0, 20)
                 End If
             End If
@@ -567,12 +565,12 @@ Partial Public Class frmMain
             If Not String.IsNullOrEmpty(eleDoc.ErrorLog) Then
                 ' Errors collected by the cleaner are logged for every document, whether or not
                 ' documents are being converted.
-                WriteLogEntry(strRecordDate & "> " & eleDoc.ErrorLog)
+                WriteLogEntry(strDocNumber & "> " & eleDoc.ErrorLog)
             End If
 
             'get receipt number and fees
             strReceiptNum = eleDoc.ReceiptNumber & String.Empty
-            curPrincipal = 0
+            decRecFee = 0
             ' TotalFees wins when it is non-zero. Otherwise the four separate fees are summed. For
             ' example, 10 + 5 + 1 + 0 gives 16.
             decTotal = eleDoc.TotalFees
@@ -587,7 +585,7 @@ Partial Public Class frmMain
             ' converted in an earlier run.
             If chkDocs.Checked Then
                 'update document status
-                UpdateStatus("Converting document " & strRecordDate, False)
+                UpdateStatus("Converting document " & strDocNumber, False)
                 'convert document record
                 Dim newReceipt As New ConversionStorage.Domain.Receipt
                 ' The temporary document number is "CO" plus the receipt count plus one, padded to
@@ -598,11 +596,11 @@ Partial Public Class frmMain
 
                 'get receipt record
                 Dim receiptList As New List(Of ConversionStorage.Domain.Receipt)
-                newReceipt = GetReceipt(conSrc, conDest, strReceiptNum, strTempDocNum, strReturn, strDocVolume, decTotal)
+                newReceipt = GetReceipt(conSrc, conDest, strReceiptNum, strTempDocNum, strReturn, strRecDateTime, decTotal)
                 If newReceipt IsNot Nothing Then
                     ' Val returns 0 for an empty or non-numeric amount. A document without a
                     ' receipt keeps the 0 set above, so its charge is zero.
-                    curPrincipal = CDec(Val(newReceipt.Amount & String.Empty))
+                    decRecFee = CDec(Val(newReceipt.Amount & String.Empty))
                     receiptList.Add(newReceipt)
                     ConversionStorage.DataController.receipt.StoreReceipts(receiptList)
                 End If
@@ -612,16 +610,16 @@ Partial Public Class frmMain
                 ' PrintReturnLabel 1, eRecorded 0. Empty optional address fields, a missing
                 ' document date or return date, and a consideration of zero or less become NULL.
                 ' Dates and the consideration are written in current-culture text.
-                abQuery = "INSERT INTO Documents ([DocNumber], [DepartmentID], [Pages], [DocumentDate], " & _
+                strSQL = "INSERT INTO Documents ([DocNumber], [DepartmentID], [Pages], [DocumentDate], " & _
                         "[RecordDateTime], [CustomerID], [Notes], [Consideration], [UCCDesc], [ReturnTo], [ReturnAdd1], [ReturnAdd2], " & _
                         "[ReturnCity], [ReturnState], [ReturnZip], [DateReturned], [FileNumber], [CreateDateTime], " & _
                         "[CreatorID], [LastModDateTime], [LastModID], [PrintReturnLabel], [eRecorded], [ReceiptID]) " & _
                         "VALUES (" & _
-                        "'" & SqlSafe(strRecordDate) & "', " & _
-                        "" & CType(1, String) & ", " & _
-                        "" & CType(intpages, String) & ", " & _
+                        "'" & SqlSafe(strDocNumber) & "', " & _
+                        "" & 1 & ", " & _
+                        "" & intpages & ", " & _
                         "" & IIf(strDocDate.ToString = "", "NULL", "'" & strDocDate & "'") & ", " & _
-                        "'" & strDocVolume & "', " & _
+                        "'" & strRecDateTime & "', " & _
                         "" & 0 & ", " & _
                         "'" & SqlSafe(strNotes) & "', " & _
                         "" & IIf(dblconsideration > 0, dblconsideration, "NULL") & ", " & _
@@ -642,14 +640,14 @@ Partial Public Class frmMain
                         "" & 0 & ", " & _
                         "" & lngReceiptID & "" & ")"
 
-                cmdDest.CommandText = abQuery
+                cmdDest.CommandText = strSQL
                 Try
                     cmdDest.ExecuteNonQuery()
                 Catch ex As Exception
                     ' A failed insert is logged and the loop goes on. Instruments, events and
                     ' receipt items for this document still run, finding the document only through
                     ' GetDocID by its number.
-                    WriteLogEntry(strRecordDate & "> could not write doc record. Exception: " & ex.Message)
+                    WriteLogEntry(strDocNumber & "> could not write doc record. Exception: " & ex.Message)
                 End Try
 
                 'get instrumentID from document
@@ -699,7 +697,7 @@ Partial Public Class frmMain
                 End If
 
                 'get document id
-                lngDocID = GetDocID(conDest, strRecordDate)
+                lngDocID = GetDocID(conDest, strDocNumber)
 
                 'store instrument data
                 Dim docinstRecord As New ConversionStorage.Domain.DocumentInstrument With
@@ -707,46 +705,46 @@ Partial Public Class frmMain
                 ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(docinstRecord)
 
                 'store record for document conversion in event log
-                abQuery = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
-                    "VALUES ('Document Converted', " & CType(1, String) & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & _
-                    CType(2, String) & ", " & lngDocID & ", '" & GetMachineName() & "')"
+                strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " & _
+                    "VALUES ('Document Converted', " & 1 & ", '" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', 'Document was converted into Document Pro.', " & _
+                    2 & ", " & lngDocID & ", '" & GetMachineName() & "')"
                 ' Every EventLog row here uses ItemType 2 with the document ID. The conversion
                 ' event is stamped with the current local time in culture format.
-                cmdDest.CommandText = abQuery
+                cmdDest.CommandText = strSQL
                 Try
                     cmdDest.ExecuteNonQuery()
                 Catch ex As Exception
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> exception occurred attempting to write Document converted record.")
+                        WriteLogEntry(strDocNumber & "> exception occurred attempting to write Document converted record.")
                     End If
                 End Try
 
                 'CREATED
                 'store event log record for document creation
-                abQuery = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
-                    "VALUES ('Created', " & intCreatedBy & ", '" & strDocVolume & "', 'Document created.', " & CType(2, String) & ", " & lngDocID & ", " & CType(1, String) & ")"
+                strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
+                    "VALUES ('Created', " & intCreatedBy & ", '" & strRecDateTime & "', 'Document created.', " & 2 & ", " & lngDocID & ", " & 1 & ")"
                 ' The Created event is stamped with the record date, not with the source
                 ' CREATEDATE.
-                cmdDest.CommandText = abQuery
+                cmdDest.CommandText = strSQL
                 Try
                     cmdDest.ExecuteNonQuery()
                 Catch ex As Exception
                     If chkDocs.Checked Then
-                        WriteLogEntry(strRecordDate & "> exception occurred attempting to write Document created record.")
+                        WriteLogEntry(strDocNumber & "> exception occurred attempting to write Document created record.")
                     End If
                 End Try
 
                 'SCANNED
                 'store event log record for document scanned
-                If Not String.IsNullOrEmpty(strReceiptDate) Then
-                    abQuery = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
-                        "VALUES ('Scanned', " & CType(1, String) & ", '" & SqlSafe(strReceiptDate) & "', 'Images processed through batch scanning.', " & CType(2, String) & ", " & lngDocID & ", " & CType(2, String) & ")"
-                    cmdDest.CommandText = abQuery
+                If Not String.IsNullOrEmpty(strScanDate) Then
+                    strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
+                        "VALUES ('Scanned', " & 1 & ", '" & SqlSafe(strScanDate) & "', 'Images processed through batch scanning.', " & 2 & ", " & lngDocID & ", " & 2 & ")"
+                    cmdDest.CommandText = strSQL
                     Try
                         cmdDest.ExecuteNonQuery()
                     Catch ex As Exception
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> exception occurred attempting to write Document scanned record.")
+                            WriteLogEntry(strDocNumber & "> exception occurred attempting to write Document scanned record.")
                         End If
                     End Try
                 End If
@@ -754,14 +752,14 @@ Partial Public Class frmMain
                 'MODIFIED
                 'store event log record for document modified
                 If Not String.IsNullOrEmpty(strModifiedBy) Then
-                    abQuery = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
-                        "VALUES ('Modified', " & intModUserID & ", '" & dtmModDate & "', 'Document " & SqlSafe(strRecordDate) & " was modified by user.', " & CType(2, String) & ", " & lngDocID & ", " & CType(0, String) & ")"
-                    cmdDest.CommandText = abQuery
+                    strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
+                        "VALUES ('Modified', " & intModUserID & ", '" & dtmModDate & "', 'Document " & SqlSafe(strDocNumber) & " was modified by user.', " & 2 & ", " & lngDocID & ", " & 0 & ")"
+                    cmdDest.CommandText = strSQL
                     Try
                         cmdDest.ExecuteNonQuery()
                     Catch ex As Exception
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> exception occurred attempting to write Document modified record.")
+                            WriteLogEntry(strDocNumber & "> exception occurred attempting to write Document modified record.")
                         End If
                     End Try
                 End If
@@ -769,14 +767,14 @@ Partial Public Class frmMain
                 'RETURNED
                 'store EventLog record for returned document
                 If Not String.IsNullOrEmpty(dtmReturned) Then
-                    abQuery = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
-                        "VALUES ('Returned', " & CType(1, String) & ", '" & dtmReturned & "', 'Return date set to " & dtmReturned & ".', " & CType(2, String) & ", " & lngDocID & ", " & CType(5, String) & ")"
-                    cmdDest.CommandText = abQuery
+                    strSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [WorkflowTaskID]) " & _
+                        "VALUES ('Returned', " & 1 & ", '" & dtmReturned & "', 'Return date set to " & dtmReturned & ".', " & 2 & ", " & lngDocID & ", " & 5 & ")"
+                    cmdDest.CommandText = strSQL
                     Try
                         cmdDest.ExecuteNonQuery()
                     Catch ex As Exception
                         If chkDocs.Checked Then
-                            WriteLogEntry(strRecordDate & "> exception occurred attempting to write Document created record.")
+                            WriteLogEntry(strDocNumber & "> exception occurred attempting to write Document created record.")
                         End If
                     End Try
                 End If
@@ -787,34 +785,34 @@ Partial Public Class frmMain
                     ' The receipt item ID is then looked up by receipt ID.
                     Dim newReceiptItems As New List(Of ConversionStorage.Domain.ReceiptItem)
                     newReceiptItems.Add(New ConversionStorage.Domain.ReceiptItem With
-                                            {.ReceiptID = lngReceiptID, .DocID = lngDocID, .InstrumentID = lngInstrumentID, .ChargeTotal = curPrincipal})
+                                            {.ReceiptID = lngReceiptID, .DocID = lngDocID, .InstrumentID = lngInstrumentID, .ChargeTotal = decRecFee})
                     ConversionStorage.DataController.receiptitem.StoreReceiptItems(newReceiptItems)
 
                     'retrieve ID for lookups
                     Dim lngReceiptItemID As Integer = GetReceiptItemId(conDest, lngReceiptID)
                     'add charge and cash transactions
-                    Dim newTaxTrans As New List(Of ConversionStorage.Domain.Transaction)
+                    Dim newTransactions As New List(Of ConversionStorage.Domain.Transaction)
                     ' Each document gets a matching pair of transactions: a charge of minus the
                     ' amount and a cash payment of the same amount. For example, 16 gives -16 and
                     ' +16, netting to zero.
-                    newTaxTrans.Add(New ConversionStorage.Domain.Transaction With
+                    newTransactions.Add(New ConversionStorage.Domain.Transaction With
                                         {.ReceiptID = lngReceiptID, .ReceiptItemID = lngReceiptItemID, .DocID = lngDocID,
-                                         .Amount = curPrincipal * -1, .PaymentType = "Charge"})
-                    newTaxTrans.Add(New ConversionStorage.Domain.Transaction With
+                                         .Amount = decRecFee * -1, .PaymentType = "Charge"})
+                    newTransactions.Add(New ConversionStorage.Domain.Transaction With
                                         {.ReceiptID = lngReceiptID, .ReceiptItemID = lngReceiptItemID, .DocID = lngDocID,
-                                         .Amount = curPrincipal, .PaymentType = "Cash"})
-                    ConversionStorage.DataController.transaction.StoreTransactions(newTaxTrans)
+                                         .Amount = decRecFee, .PaymentType = "Cash"})
+                    ConversionStorage.DataController.transaction.StoreTransactions(newTransactions)
                 Else
-                    WriteLogEntry(strRecordDate & "> no document found. Skipping ReceiptItem and Transaction records.")
+                    WriteLogEntry(strDocNumber & "> no document found. Skipping ReceiptItem and Transaction records.")
                 End If
 
                 'store image key values
                 Dim strAllImageIDs As New List(Of String)
                 strAllImageIDs = eleDoc.ImageID
                 For Each strImageID As String In strAllImageIDs
-                    abQuery = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) " & _
+                    strSQL = "INSERT INTO ConversionKey ([DocID], [DocumentID], [AttachmentID]) " & _
                             "VALUES (" & lngDocID & ", '" & SqlSafe(strDocID) & "', '" & SqlSafe(strImageID) & "')"
-                    cmdDest.CommandText = abQuery
+                    cmdDest.CommandText = strSQL
                     ' These inserts are not inside a Try, so a failed image key insert ends the
                     ' whole run, not just this document.
                     cmdDest.ExecuteNonQuery()
@@ -822,7 +820,7 @@ Partial Public Class frmMain
             End If
 
             'get document ID
-            lngDocID = GetDocID(conDest, strRecordDate)
+            lngDocID = GetDocID(conDest, strDocNumber)
 
             'handle parties if checked
             If chkParties.Checked = True Then
@@ -831,28 +829,28 @@ Partial Public Class frmMain
                 If chkDocs.Checked = False Then
                     ' Progress is shown here only when documents are not being converted, since
                     ' that step already reports each document.
-                    UpdateStatus("Converting parties for doc " & strRecordDate, False)
+                    UpdateStatus("Converting parties for doc " & strDocNumber, False)
                 End If
-                Dim newParties As New List(Of ConversionStorage.Domain.Party)
+                Dim newGrantors As New List(Of ConversionStorage.Domain.Party)
                 For Each party As ConversionStorage.Domain.Party In eleDoc.Grantors
                     Dim partyName As String = party.PartyName
                     ' Party names are cut to 70 characters. Grantors and grantees are stored in
                     ' separate calls, each keeping its cleaner's type and sort order.
                     If partyName.Length > 70 Then
-                        WriteLogEntry(strRecordDate & "> truncating grantor name " & partyName)
+                        WriteLogEntry(strDocNumber & "> truncating grantor name " & partyName)
                         partyName = partyName.Substring(0, 70)
                     End If
-                    newParties.Add(New ConversionStorage.Domain.Party With
+                    newGrantors.Add(New ConversionStorage.Domain.Party With
                         {.DocumentID = lngDocID, .PartyName = partyName, .PartyType = party.PartyType, .SortOrder = party.SortOrder})
                 Next
-                ConversionStorage.DataController.Parties.StoreParties(newParties)
+                ConversionStorage.DataController.Parties.StoreParties(newGrantors)
 
                 'add grantees
                 Dim newGrantees As New List(Of ConversionStorage.Domain.Party)
                 For Each party As ConversionStorage.Domain.Party In eleDoc.Grantees
                     Dim partyName As String = party.PartyName
                     If partyName.Length > 70 Then
-                        WriteLogEntry(strRecordDate & "> truncating grantee name " & partyName)
+                        WriteLogEntry(strDocNumber & "> truncating grantee name " & partyName)
                         partyName = partyName.Substring(0, 70)
                     End If
                     newGrantees.Add(New ConversionStorage.Domain.Party With
@@ -865,7 +863,7 @@ Partial Public Class frmMain
             If chkLegals.Checked Then
 
                 If chkDocs.Checked = False Then
-                    UpdateStatus("Converting legals for doc " & strRecordDate, False)
+                    UpdateStatus("Converting legals for doc " & strDocNumber, False)
                 End If
                 Dim legalEntries As New List(Of ConversionStorage.Domain.Legal)
                 For Each leg As ConversionStorage.Domain.Legal In eleDoc.Legal
@@ -876,7 +874,7 @@ Partial Public Class frmMain
                         ' A section ending in N, W, S or E, or longer than 2 characters, clears
                         ' township, range and section together. For example, "12N" or "123" drops
                         ' all three.
-                        WriteLogEntry(strRecordDate & "> invalid TRS data: Twp = " & leg.Twp & "; Rge = " & leg.Rge & "; Sec = " & leg.Sec)
+                        WriteLogEntry(strDocNumber & "> invalid TRS data: Twp = " & leg.Twp & "; Rge = " & leg.Rge & "; Sec = " & leg.Sec)
                         leg.Sec = String.Empty
                         leg.Twp = String.Empty
                         leg.Rge = String.Empty
@@ -886,15 +884,15 @@ Partial Public Class frmMain
                     If leg.Block.Length > 3 Then
                         ' Fixed widths: block 3, lot 10, legal text 80. Each cut is logged with
                         ' the full value.
-                        WriteLogEntry(strRecordDate & "> truncating Block " & leg.Block)
+                        WriteLogEntry(strDocNumber & "> truncating Block " & leg.Block)
                         leg.Block = leg.Block.Substring(0, 3)
                     End If
                     If leg.Lot.Length > 10 Then
-                        WriteLogEntry(strRecordDate & "> truncating Lot " & leg.Lot)
+                        WriteLogEntry(strDocNumber & "> truncating Lot " & leg.Lot)
                         leg.Lot = leg.Lot.Substring(0, 10)
                     End If
                     If leg.Legal.Length > 80 Then
-                        WriteLogEntry(strRecordDate & "> truncating Legal " & leg.Legal)
+                        WriteLogEntry(strDocNumber & "> truncating Legal " & leg.Legal)
                         leg.Legal = leg.Legal.Substring(0, 80)
                     End If
 
@@ -921,14 +919,14 @@ Partial Public Class frmMain
 
                 'convert assessor numbers
                 If chkDocs.Checked = False Then
-                    UpdateStatus("Converting assessor numbers for doc " & strRecordDate, False)
+                    UpdateStatus("Converting assessor numbers for doc " & strDocNumber, False)
                 End If
                 Dim newParcelNumbers As New List(Of ConversionStorage.Domain.AssessorNumber)
                 For Each assessor As ConversionStorage.Domain.AssessorNumber In eleDoc.ParcelNumber
                     Dim element As String = assessor.AssessorNumber
                     ' Parcel numbers are cut to 30 characters.
                     If element.Length > 30 Then
-                        WriteLogEntry(strRecordDate & "> truncating assessor number " & element)
+                        WriteLogEntry(strDocNumber & "> truncating assessor number " & element)
                         element = element.Substring(0, 30)
                     End If
                     newParcelNumbers.Add(New ConversionStorage.Domain.AssessorNumber With

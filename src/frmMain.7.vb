@@ -18,7 +18,7 @@ Partial Public Class frmMain
         Dim n As XName = ns.GetName("n")
         Dim c As XName = ns.GetName("c")
         Dim v As XName = ns.GetName("v")
-        Dim user As XName = ns.GetName("user")
+        Dim xnUser As XName = ns.GetName("user")
 
         Dim conSQLSource As New SqlConnection
         Dim cmdDocTitles As New Data.Odbc.OdbcCommand
@@ -33,10 +33,10 @@ Partial Public Class frmMain
         Dim intChangedByUserID As Integer
         Dim dtOriginalDate As Date
         Dim dtModifiedDate As Date
-        Dim strImageBack As String = String.Empty
+        Dim strImagePath As String = String.Empty
         Dim strStartID As String = String.Empty
-        Dim strLastID As String = String.Empty
-        Dim intKeyFieldID As Integer = 0
+        Dim strDocFilter As String = String.Empty
+        Dim intDocTypeCount As Integer = 0
         Dim strInstrumentCode As String = String.Empty
         Dim intInstrumentID As Integer
         Dim lngDocID As Integer
@@ -56,7 +56,7 @@ Partial Public Class frmMain
         Dim strSQL As String
         Dim rst As Data.Odbc.OdbcDataReader
         Dim strSrcConnection As String
-        Dim strTmp2Table As String
+        Dim strDataTable As String
         Dim blobCheck As Byte()
         Dim blob As Byte()
         Dim strExtID As String
@@ -64,7 +64,7 @@ Partial Public Class frmMain
         Dim strScanDate As String
         Dim strDateReturned As String
         Dim strModDate As String
-        Dim intLocalPages As Integer
+        Dim intPages As Integer
         Dim strReturn1 As String
         Dim strReturnAddr1 As String
         Dim strReturnAddr2 As String
@@ -78,7 +78,7 @@ Partial Public Class frmMain
         Dim strZipTemp As String
         Dim strNotes As String
         Dim strLegalNotes As String
-        Dim strPendingFileNum As String
+        Dim strFileNumber As String
 
         'This part of the code imports documents into the document table.
         '******************************************************************
@@ -112,16 +112,16 @@ Partial Public Class frmMain
 
             strSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
             cmdDest.CommandText = strSQL
-            strImageBack = (cmdDest.ExecuteScalar) & "\Images\"
+            strImagePath = (cmdDest.ExecuteScalar) & "\Images\"
 
             ' A start ID limits the run to DOCUMENTID values at or above it. With ORDER BY
             ' DOCUMENTID below, a stopped run can be resumed from a known ID. The comparison is on
             ' quoted text.
             strStartID = String.Concat(txtStartID.Text, String.Empty)
             If Not String.IsNullOrEmpty(strStartID) Then
-                strLastID = String.Concat("AND DOCUMENTID >= '", SqlSafe(strStartID), "' ")
+                strDocFilter = String.Concat("AND DOCUMENTID >= '", SqlSafe(strStartID), "' ")
             Else
-                strLastID = String.Empty
+                strDocFilter = String.Empty
             End If
 
             ' "ALL", "all", "*" or an empty box means no TOP clause. Any other value goes through
@@ -138,7 +138,7 @@ Partial Public Class frmMain
 
             ' Only documents whose format starts with "application/idoc" are read. Titles starting
             ' with "TN" and formats ending in "MA" are skipped. Rows come in DOCUMENTID order.
-            strSQL = "SELECT" & strTop & " * FROM DOCUMENT WHERE DOCUMENTFORMAT LIKE 'application/idoc%' AND DOCUMENTTITLE NOT LIKE 'TN%' AND DOCUMENTFORMAT NOT LIKE '%MA' " & strLastID & "ORDER BY DOCUMENTID"
+            strSQL = "SELECT" & strTop & " * FROM DOCUMENT WHERE DOCUMENTFORMAT LIKE 'application/idoc%' AND DOCUMENTTITLE NOT LIKE 'TN%' AND DOCUMENTFORMAT NOT LIKE '%MA' " & strDocFilter & "ORDER BY DOCUMENTID"
             cmdDocTitles.CommandText = strSQL
 
             rst = cmdDocTitles.ExecuteReader
@@ -159,7 +159,7 @@ Partial Public Class frmMain
 
                 dtModifiedDate = DateValue(rst.Item("MODIFICATIONDATE")) & " " & TimeValue(rst.Item("MODIFICATIONDATE"))
 
-                strTmp2Table = String.Empty
+                strDataTable = String.Empty
 
                 ' Document XML is in DOCUMENTDATA, or in DOCUMENTDATA2 when DOCUMENTDATA has no
                 ' row with data for this ID. ExecuteScalar returns Nothing when no row matches.
@@ -167,13 +167,13 @@ Partial Public Class frmMain
                 cmdSource.CommandText = strSQL
                 blobCheck = TryCast(cmdSource.ExecuteScalar, Byte())
                 If Not blobCheck Is Nothing Then
-                    strTmp2Table = "DOCUMENTDATA"
+                    strDataTable = "DOCUMENTDATA"
                 Else
-                    strTmp2Table = "DOCUMENTDATA2"
+                    strDataTable = "DOCUMENTDATA2"
                 End If
 
                 ' The XML is read a second time from whichever table was chosen above.
-                strSQL = "SELECT DOCUMENTDATA FROM " & strTmp2Table & " WHERE DOCUMENTID = '" & SqlSafe(strOldDocNumber) & "'"
+                strSQL = "SELECT DOCUMENTDATA FROM " & strDataTable & " WHERE DOCUMENTID = '" & SqlSafe(strOldDocNumber) & "'"
                 cmdSource.CommandText = strSQL
                 blob = cmdSource.ExecuteScalar
 
@@ -181,23 +181,23 @@ Partial Public Class frmMain
 
                 ' System fields are read first and user fields second. Each field yields its
                 ' fieldname and fieldtype attributes plus all of its "c" children as values.
-                Dim query4 = From e In doc.Elements.Elements(xnSystem).Elements Select fieldname = CStr(e.@fieldname), fieldtype = CStr(e.@fieldtype), fieldvalues = e.Elements(c)
+                Dim systemFields = From e In doc.Elements.Elements(xnSystem).Elements Select fieldname = e.@fieldname, fieldtype = e.@fieldtype, fieldvalues = e.Elements(c)
 
-                Dim query5 = From e In doc.Elements.Elements(user).Elements Select fieldname = CStr(e.@fieldname), fieldtype = CStr(e.@fieldtype), fieldvalues = e.Elements(c)
+                Dim userFields = From e In doc.Elements.Elements(xnUser).Elements Select fieldname = e.@fieldname, fieldtype = e.@fieldtype, fieldvalues = e.Elements(c)
 
                 ClearVariables()
 
                 Dim Dirty As New List(Of DirtyDocumentField)
 
-                For Each ele4 In (query4).Union(query5)
+                For Each xmlField In systemFields.Union(userFields)
 
                     Dim field As New DirtyDocumentField
 
-                    field.DataType = field.ConvertDataType(ele4.fieldtype)
-                    field.FieldName = ele4.fieldname
+                    field.DataType = field.ConvertDataType(xmlField.fieldtype)
+                    field.FieldName = xmlField.fieldname
 
-                    For Each ele5 In ele4.fieldvalues
-                        field.Values.Add(CStr(ele5))
+                    For Each xmlValue In xmlField.fieldvalues
+                        field.Values.Add(CStr(xmlValue))
                     Next
 
                     Dirty.Add(field)
@@ -226,7 +226,7 @@ Partial Public Class frmMain
                 ' only for the Modified event.
                 strModDate = Now.ToShortDateString
 
-                intLocalPages = clean.Pages
+                intPages = clean.Pages
 
                 ' The Return fields take precedence, with ReturnAdd as the fallback. Appending
                 ' String.Empty turns Nothing into an empty string before any Length check.
@@ -448,12 +448,12 @@ Partial Public Class frmMain
                     strReturnAddr2 = strReturnAddr2.Substring(0, 50)
                 End If
 
-                strPendingFileNum = clean.ML & String.Empty
+                strFileNumber = clean.ML & String.Empty
                 ' The file number is cut to 20 characters only when documents are converted, the
                 ' only case in which it is stored.
-                If strPendingFileNum.Length > 20 AndAlso chkDocs.Checked Then
-                    WriteLogEntry(clean.ExternalId & "> truncating File Number " & strPendingFileNum)
-                    strPendingFileNum = strPendingFileNum.Substring(0, 20)
+                If strFileNumber.Length > 20 AndAlso chkDocs.Checked Then
+                    WriteLogEntry(clean.ExternalId & "> truncating File Number " & strFileNumber)
+                    strFileNumber = strFileNumber.Substring(0, 20)
                 End If
 
                 If Not String.IsNullOrEmpty(clean.ErrorLog) Then
@@ -500,7 +500,7 @@ Partial Public Class frmMain
                     Dim objDocument As Domain.Document = New Document
                     objDocument.DocNum = clean.ExternalId
                     objDocument.DeptID = 1
-                    objDocument.Pages = intLocalPages
+                    objDocument.Pages = intPages
                     objDocument.DocDate = clean.DocDate
                     objDocument.RecDateTime = strRecDateTime
                     objDocument.CustID = 0
@@ -514,7 +514,7 @@ Partial Public Class frmMain
                     objDocument.ReturnState = strState
                     objDocument.ReturnZip = strZip
                     objDocument.DateReturned = clean.ReturnDate
-                    objDocument.FileNumber = strPendingFileNum
+                    objDocument.FileNumber = strFileNumber
                     objDocument.DateCreated = dtOriginalDate
                     objDocument.CreatorID = intOriginalUserID
                     objDocument.DateModified = strModDate
@@ -543,11 +543,11 @@ Partial Public Class frmMain
                             ' codes are unique only within one run. For example, "WARRANTY DEED"
                             ' becomes "WARRAN1". Types shorter than six characters are not
                             ' uppercased.
-                            intKeyFieldID = intKeyFieldID + 1
+                            intDocTypeCount = intDocTypeCount + 1
                             If clean.DocumentType.Length >= 6 Then
-                                strInstrumentCode = clean.DocumentType.Substring(0, 6).ToUpper & intKeyFieldID.ToString
+                                strInstrumentCode = clean.DocumentType.Substring(0, 6).ToUpper & intDocTypeCount.ToString
                             Else
-                                strInstrumentCode = clean.DocumentType & intKeyFieldID.ToString
+                                strInstrumentCode = clean.DocumentType & intDocTypeCount.ToString
                             End If
                             Dim strInstr As String = clean.DocumentType
                             If strInstr.Length > 50 Then strInstr = strInstr.Substring(0, 50)
